@@ -5,7 +5,7 @@ Module FilterModule
     ''' </summary>
     Public Structure FilterType
         Public FilterID As String
-        Public a As Char
+        Public FilterType As Char
         Public FilterName As String
         Public LastSavedDate As Date
         Public FilterWHEREClause, FilterDescription, FilterDescriptionTextOnly As String
