@@ -29,8 +29,8 @@ Public Class ChangePassword
          Else
 
             If Request.Form("OldPassword") = "" And _
-               Request.Form("NewPassword") = "" And _
-               Request.QueryString("Invalid") = "" Then
+               Request.Form("NewPassword") = "" Or _
+               Request.QueryString("Invalid") = "True" Then
 
                WriteMainMenu(Request, Response, Session)
                Response.Write("<FORM NAME=frm METHOD=POST ACTION='ChangePassword.aspx'>" & vbCrLf)

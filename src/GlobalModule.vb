@@ -204,7 +204,7 @@ Module GlobalModule
       bDataToEncrypt = System.Text.Encoding.UTF8.GetBytes(Data)
       Dim derivedPassword As New PasswordDeriveBytes(Key, byKey)
 
-      byKey = derivedPassword.CryptDeriveKey("RC2", "MD5", 128, IV)
+      byKey = MD5.Create().ComputeHash(System.Text.Encoding.UTF8.GetBytes(Key))
       desProvider.KeySize = 128
       Dim desEncrypt As ICryptoTransform = desProvider.CreateEncryptor(byKey, IV)
       Dim encryptStream As New MemoryStream
@@ -245,7 +245,7 @@ Module GlobalModule
          Next DataLength
          Dim derivedPassword As New PasswordDeriveBytes(Key, byKey)
 
-         byKey = derivedPassword.CryptDeriveKey("RC2", "MD5", 128, IV)
+         byKey = MD5.Create().ComputeHash(System.Text.Encoding.UTF8.GetBytes(Key))
          Dim desDecrypt As ICryptoTransform = desProvider.CreateDecryptor(byKey, IV)
          encryptStream = New MemoryStream
          csStream = New CryptoStream(encryptStream, desDecrypt, CryptoStreamMode.Write)

@@ -147,20 +147,31 @@ Namespace eInfoDesigns.dbProvider.MySqlClient
         End Function
 
         Public Function ExecuteNonQuery() As Integer Implements IDbCommand.ExecuteNonQuery
+            SendParametersAsBinary()
             Return Inner.ExecuteNonQuery()
         End Function
 
         Public Function ExecuteReader() As IDataReader Implements IDbCommand.ExecuteReader
+            SendParametersAsBinary()
             Return Inner.ExecuteReader()
         End Function
 
         Public Function ExecuteReader(ByVal Behavior As CommandBehavior) As IDataReader Implements IDbCommand.ExecuteReader
+            SendParametersAsBinary()
             Return Inner.ExecuteReader(Behavior)
         End Function
 
         Public Function ExecuteScalar() As Object Implements IDbCommand.ExecuteScalar
+            SendParametersAsBinary()
             Return Inner.ExecuteScalar()
         End Function
+
+        ' The program's SQL runs with NO_BACKSLASH_ESCAPES, where MySqlConnector's escaped text form of
+        ' a byte array (an encrypted password) arrives altered: a command with parameters is prepared,
+        ' so that they travel in the binary protocol, as they are.
+        Private Sub SendParametersAsBinary()
+            If Inner.Parameters.Count > 0 Then Inner.Prepare()
+        End Sub
 
         Public Sub Dispose() Implements IDisposable.Dispose
             Inner.Dispose()

@@ -1,0 +1,11 @@
+<%@ Page Inherits="ezWebReports.AddNewDataSourceResults" %>
+<HTML>
+<HEAD>
+<TITLE>EZ WebReports - Add New Data Source Results</TITLE>
+<LINK REL="stylesheet" HREF="Menu-Style.css" TYPE="text/css">
+<SCRIPT LANGUAGE="JavaScript" SRC="MenuFunctions.js"></SCRIPT>
+</HEAD>
+<BODY>
+<% Main(); %>
+</BODY>
+</HTML>

@@ -1,0 +1,11 @@
+<%@ Page Inherits="ezWebReports.Main" %>
+<HTML>
+<HEAD>
+<TITLE>EZ WebReports - Main</TITLE>
+<LINK REL="stylesheet" HREF="Menu-Style.css" TYPE="text/css">
+<SCRIPT LANGUAGE="JavaScript" SRC="MenuFunctions.js"></SCRIPT>
+</HEAD>
+<BODY>
+<% Main(); %>
+</BODY>
+</HTML>

@@ -1,0 +1,17 @@
+#!/usr/bin/env bash
+# Builds the program and its tests, and runs the tests (they start the program on a database of their own).
+# Ends with a line "N passed, N failed".
+set -u
+top=$(cd "$(dirname "$0")" && pwd)
+cd "$top"
+dotnet build src/ezWebReports.vbproj -nologo -v q -clp:"ErrorsOnly;NoSummary" || exit 1
+dotnet build tests/ezWebReports.Tests.vbproj -nologo -v q -clp:"ErrorsOnly;NoSummary" || exit 1
+runner=$(ls ~/.nuget/packages/xunit.runner.console/2.9.3/tools/net472/xunit.console.exe)
+mono "$runner" tests/bin/Debug/net48/ezWebReports.Tests.dll -noshadow -noappdomain -xml tests/bin/results.xml "$@"
+code=$?
+total=$(grep -o '<assembly [^>]*' tests/bin/results.xml | grep -o ' total="[0-9]*"' | grep -o '[0-9]*')
+failed=$(grep -o '<assembly [^>]*' tests/bin/results.xml | grep -o ' failed="[0-9]*"' | grep -o '[0-9]*')
+errors=$(grep -o '<assembly [^>]*' tests/bin/results.xml | grep -o ' errors="[0-9]*"' | grep -o '[0-9]*')
+skipped=$(grep -o '<assembly [^>]*' tests/bin/results.xml | grep -o ' skipped="[0-9]*"' | grep -o '[0-9]*')
+echo "$((total - failed - skipped)) passed, $((failed + errors)) failed"
+exit $code

@@ -1,0 +1,128 @@
+' Starts the program once for all tests: a copy of src/ whose Web.config names a database of the
+' tests' own, fresh from db/schema.sql, served by start.sh on its own port; stops it all at the end.
+Imports System.IO
+Imports System.Net
+Imports System.Net.Http
+
+Public Class AppFixture
+    Implements IDisposable
+
+    Public Const TestDatabase As String = "ezwebreports_test"
+    Public Shared ReadOnly Top As String = FindTop()
+    Public ReadOnly Work As String = Path.Combine(Path.GetTempPath(), "ezwr-test-" & Guid.NewGuid().ToString("N"))
+    Public Property Port As Integer = 18080
+
+    Public Sub New()
+        Sql("DROP DATABASE IF EXISTS " & TestDatabase, "")
+        Start(Work, Port)
+        ' an administrator of the tests' own, so that the seeded one stays as the schema makes it
+        Sql("INSERT INTO Users SELECT 'boss','Boss',Password,'Y','Y','A',NULL,NOW() FROM Users WHERE UserID='admin'")
+    End Sub
+
+    Public Sub Start(ByVal Folder As String, ByVal OnPort As Integer, Optional ByVal WindowsSecurity As Boolean = False)
+        Dim Web As String = Path.Combine(Folder, "web")
+        Directory.CreateDirectory(Folder)
+        Run("cp", "-r " & Q(Path.Combine(Top, "src")) & " " & Q(Web), Top)
+        Dim Config As String = Path.Combine(Web, "Web.config")
+        Dim Text As String = File.ReadAllText(Config).Replace("Database=ezwebreports;", "Database=" & TestDatabase & ";")
+        If WindowsSecurity Then
+            Text = Text.Replace("""UseWindowsSecurity"" value=""N""", """UseWindowsSecurity"" value=""Y""")
+            File.WriteAllText(Path.Combine(Folder, "htpasswd"), "boss:" & Run("openssl", "passwd -apr1 secret", Top).Trim() & vbLf & "stranger:" & Run("openssl", "passwd -apr1 secret", Top).Trim() & vbLf)
+        End If
+        File.WriteAllText(Config, Text)
+        Run("bash", Q(Path.Combine(Top, "start.sh")), Top, Env(Folder, OnPort, WindowsSecurity))
+    End Sub
+
+    Public Sub [Stop](ByVal Folder As String, ByVal OnPort As Integer)
+        Run("bash", Q(Path.Combine(Top, "start.sh")) & " stop", Top, Env(Folder, OnPort, False))
+        Directory.Delete(Folder, True)
+    End Sub
+
+    Private Function Env(ByVal Folder As String, ByVal OnPort As Integer, ByVal WindowsSecurity As Boolean) As Dictionary(Of String, String)
+        Dim Variables As New Dictionary(Of String, String) From {{"PORT", OnPort}, {"DB", TestDatabase}, {"NOBUILD", "1"},
+            {"WEBROOT", Path.Combine(Folder, "web")}, {"RUNDIR", Path.Combine(Folder, "run")}}
+        If WindowsSecurity Then Variables("HTPASSWD") = Path.Combine(Folder, "htpasswd")
+        Return Variables
+    End Function
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        [Stop](Work, Port)
+        Sql("DROP DATABASE IF EXISTS " & TestDatabase, "")
+    End Sub
+
+    ' Runs SQL through the mysql client as the machine's root; returns the rows, tab-separated.
+    Public Shared Function Sql(ByVal Statement As String, Optional ByVal Database As String = TestDatabase) As String
+        Return Run("mysql", "-uroot -N -B " & Database & " -e " & Q(Statement), Top).TrimEnd()
+    End Function
+
+    Public Shared Function Run(ByVal Program As String, ByVal Arguments As String, ByVal Folder As String,
+                               Optional ByVal Variables As Dictionary(Of String, String) = Nothing) As String
+        Dim Info As New ProcessStartInfo(Program, Arguments) With {.WorkingDirectory = Folder, .UseShellExecute = False,
+            .RedirectStandardOutput = True, .RedirectStandardError = True}
+        If Variables IsNot Nothing Then
+            For Each Pair In Variables
+                Info.EnvironmentVariables(Pair.Key) = Pair.Value
+            Next
+        End If
+        Using Proc As Process = Process.Start(Info)
+            Dim Errors = Proc.StandardError.ReadToEndAsync()
+            Dim Output As String = Proc.StandardOutput.ReadToEnd()
+            Proc.WaitForExit()
+            If Proc.ExitCode <> 0 Then Throw New Exception(Program & " " & Arguments & " failed: " & Errors.Result & Output)
+            Return Output
+        End Using
+    End Function
+
+    Private Shared Function Q(ByVal Value As String) As String
+        Return "'" & Value.Replace("'", "'\''") & "'"
+    End Function
+
+    Private Shared Function FindTop() As String
+        Dim Folder As String = Path.GetDirectoryName(GetType(AppFixture).Assembly.Location)
+        While Not File.Exists(Path.Combine(Folder, "start.sh"))
+            Folder = Path.GetDirectoryName(Folder.TrimEnd("/"c))
+        End While
+        Return Folder
+    End Function
+End Class
+
+<CollectionDefinition("App")>
+Public Class AppCollection
+    Implements ICollectionFixture(Of AppFixture)
+End Class
+
+' A browser's session with the program: cookies, and a User-Agent that the Logon page admits.
+Public Class Browser
+    Private ReadOnly Client As HttpClient
+    Private ReadOnly Address As String
+
+    Public Sub New(ByVal Port As Integer, Optional ByVal Credentials As ICredentials = Nothing)
+        Address = "http://127.0.0.1:" & Port & "/"
+        Client = New HttpClient(New HttpClientHandler With {.CookieContainer = New CookieContainer, .Credentials = Credentials})
+        Client.Timeout = TimeSpan.FromMinutes(3)
+        Client.DefaultRequestHeaders.TryAddWithoutValidation("User-Agent", "Mozilla/4.0 (compatible; MSIE 6.0; Windows NT 5.1)")
+    End Sub
+
+    Public Function [Get](ByVal Page As String) As String
+        Return Client.GetStringAsync(Address & Page).Result
+    End Function
+
+    Public Function Post(ByVal Page As String, ParamArray Fields() As String) As String
+        Return Send(Page, Fields).Content.ReadAsStringAsync().Result
+    End Function
+
+    ' Posts Fields, given as name, value, name, value...
+    Public Function Send(ByVal Page As String, ParamArray Fields() As String) As HttpResponseMessage
+        Dim Pairs As New List(Of KeyValuePair(Of String, String))
+        For i As Integer = 0 To Fields.Length - 1 Step 2
+            Pairs.Add(New KeyValuePair(Of String, String)(Fields(i), Fields(i + 1)))
+        Next
+        Return Client.PostAsync(Address & Page, New FormUrlEncodedContent(Pairs)).Result
+    End Function
+
+    Public Shared Function LogOn(ByVal Port As Integer, ByVal UserID As String, ByVal Password As String) As Browser
+        LogOn = New Browser(Port)
+        Dim Page As String = LogOn.Post("Logon.aspx", "UserID", UserID, "Password", Password)
+        If Not Page.Contains("Welcome To") Then Throw New Exception("Log on as " & UserID & " failed: " & Page)
+    End Function
+End Class
