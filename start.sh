@@ -81,8 +81,8 @@ echo $! > "$RUNDIR/fastcgi.pid"
 nginx -c "$RUNDIR/nginx.conf"
 
 for i in $(seq 1 60); do
-  code=$(curl -s -o /dev/null -w '%{http_code}' "http://127.0.0.1:$PORT/Logon.aspx" || true)
-  case "$code" in 200|401) break ;; esac
+  (exec 3<>"/dev/tcp/127.0.0.1/$FCGI_PORT") 2>/dev/null && break
   sleep 1
 done
+[ -n "$auth" ] || curl -s -o /dev/null "http://127.0.0.1:$PORT/Logon.aspx" || true
 echo "ezWebReports is running at http://127.0.0.1:$PORT/Logon.aspx (stop it with: $0 stop)"

@@ -8,6 +8,9 @@ Public Class AppFixture
     Implements IDisposable
 
     Public Const TestDatabase As String = "ezwebreports_test"
+    ' the reports' own data: a table of sales, in a database of the tests' own
+    Public Const DataDatabase As String = "ezwebreports_testdata"
+    Public Const DataConnection As String = "Server=127.0.0.1;Database=" & DataDatabase & ";User ID=ezwebreports;Password=ezwebreports"
     Public Shared ReadOnly Top As String = FindTop()
     Public ReadOnly Work As String = Path.Combine(Path.GetTempPath(), "ezwr-test-" & Guid.NewGuid().ToString("N"))
     Public Property Port As Integer = 18080
@@ -17,6 +20,23 @@ Public Class AppFixture
         Start(Work, Port)
         ' an administrator of the tests' own, so that the seeded one stays as the schema makes it
         Sql("INSERT INTO Users SELECT 'boss','Boss',Password,'Y','Y','A',NULL,NOW() FROM Users WHERE UserID='admin'")
+        Sql("DROP DATABASE IF EXISTS " & DataDatabase & "; CREATE DATABASE " & DataDatabase, "")
+        Sql("CREATE TABLE Sales (Region VARCHAR(20), SaleDate DATE, Amount DECIMAL(10,2), Quantity INT); " &
+            "INSERT INTO Sales VALUES ('East','2024-01-15',100.00,1),('East','2024-02-10',250.50,3)," &
+            "('West','2024-01-20',75.25,2),('West','2024-03-05',300.00,5),('North','2024-02-28',50.00,1)", DataDatabase)
+    End Sub
+
+    ' A data source on the Sales table (or another), added as an administrator adds one; returns its ID.
+    Public Function AddDataSource(ByVal Name As String, Optional ByVal Table As String = "Sales") As String
+        Dim Page As String = Browser.LogOn(Port, "boss", "admin").Post("AddNewDataSourceResults.aspx",
+            "DataSourceName", Name, "DataProviderID", "1", "TableViewName", Table, "ConnectionString", DataConnection)
+        If Not Page.Contains("has been added") Then Throw New Exception(Page)
+        Return Sql("SELECT DataSourceID FROM DataSource WHERE DataSourceName='" & Name & "'")
+    End Function
+
+    ' A user of the given security level whose password is "admin", like boss's.
+    Public Sub AddUser(ByVal UserID As String, Optional ByVal SecurityLevel As String = "U", Optional ByVal AllDataSources As String = "Y")
+        Sql("INSERT INTO Users SELECT '" & UserID & "','" & UserID & "',Password,'Y','" & AllDataSources & "','" & SecurityLevel & "',NULL,NOW() FROM Users WHERE UserID='boss'")
     End Sub
 
     Public Sub Start(ByVal Folder As String, ByVal OnPort As Integer, Optional ByVal WindowsSecurity As Boolean = False)
@@ -47,7 +67,7 @@ Public Class AppFixture
 
     Public Sub Dispose() Implements IDisposable.Dispose
         [Stop](Work, Port)
-        Sql("DROP DATABASE IF EXISTS " & TestDatabase, "")
+        Sql("DROP DATABASE IF EXISTS " & TestDatabase & "; DROP DATABASE IF EXISTS " & DataDatabase, "")
     End Sub
 
     ' Runs SQL through the mysql client as the machine's root; returns the rows, tab-separated.
