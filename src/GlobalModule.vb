@@ -489,7 +489,7 @@ Module GlobalModule
                   SQLParams = "'" & Replace(MakeSQLText(Params), ",", "','") & "'"
                End If
             Else
-               ParamList = Params
+               SQLParams = Params
             End If
             SQLParams = Replace(SQLWord, "[List]", SQLParams)
          ElseIf InStr(SQLWord, "[2]") > 0 Then
