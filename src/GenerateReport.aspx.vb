@@ -22,8 +22,8 @@ Public Class GenerateReport
         If Right(DectorFileName, 4) = ".htm" Then
             DectorFileName = Left(DectorFileName, Len(DectorFileName) - 4)
         End If
-        InputFileName = DectorFileName & ".htm"
-        OutputFileName = DectorFileName & ".pdf"
+        InputFileName = DectorFileName & ".HTM"
+        OutputFileName = DectorFileName & ".PDF"
 
         Dim Options As String
         Options = " --webpage --quiet " _
@@ -811,7 +811,7 @@ Public Class GenerateReport
             End Select
             Select Case ReportType.OutputFormat
                 Case "Excel", "ExcelNoTotal"
-                    ReportType.oExcel.oExcel.Save(TempPath & ReportType.OutputFileGUID & ".xls", Aspose.Excel.FileFormatType.Excel2000)
+                    ReportType.oExcel.oExcel.Save(TempPath & ReportType.OutputFileGUID & ".XLS", Aspose.Excel.FileFormatType.Excel2000)
                     ReportType.oExcel.oCells = Nothing
                     ReportType.oExcel.oStyles = Nothing
                     ReportType.oExcel.oSheet = Nothing

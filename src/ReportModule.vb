@@ -1895,7 +1895,7 @@ Module ReportModule
                 BaseFilterWHEREClause = Replace(BaseFilterWHEREClause, "@@@", "?", 1, -1)
 
               Case Else
-                BaseFilterWHEREClause = Replace(BaseFilterWHEREClause, "@@@", ParameterPrefix & "p" & Format(ParameterIndex, "0000"), 1, 1)
+                BaseFilterWHEREClause = Replace(BaseFilterWHEREClause, "@@@", ParameterPrefix & "p" & ParameterIndex.ToString, 1, 1)
 
             End Select
 

@@ -26,12 +26,14 @@ Public Class AppFixture
             "('West','2024-01-20',75.25,2),('West','2024-03-05',300.00,5),('North','2024-02-28',50.00,1)", DataDatabase)
     End Sub
 
-    ' A data source on the Sales table (or another), added as an administrator adds one; returns its ID.
+    ' A data source on the Sales table (or another), added as an administrator adds one, its amounts
+    ' shown with two decimals; returns its ID.
     Public Function AddDataSource(ByVal Name As String, Optional ByVal Table As String = "Sales") As String
         Dim Page As String = Browser.LogOn(Port, "boss", "admin").Post("AddNewDataSourceResults.aspx",
             "DataSourceName", Name, "DataProviderID", "1", "TableViewName", Table, "ConnectionString", DataConnection)
         If Not Page.Contains("has been added") Then Throw New Exception(Page)
-        Return Sql("SELECT DataSourceID FROM DataSource WHERE DataSourceName='" & Name & "'")
+        AddDataSource = Sql("SELECT DataSourceID FROM DataSource WHERE DataSourceName='" & Name & "'")
+        Sql("UPDATE DataSourceColumns SET Decimals=2 WHERE ColumnName='Amount' AND DataSourceID='" & AddDataSource & "'")
     End Function
 
     ' A user of the given security level whose password is "admin", like boss's.
@@ -125,6 +127,10 @@ Public Class Browser
 
     Public Function [Get](ByVal Page As String) As String
         Return Client.GetStringAsync(Address & Page).Result
+    End Function
+
+    Public Function Fetch(ByVal Page As String) As HttpResponseMessage
+        Return Client.GetAsync(Address & Page).Result
     End Function
 
     Public Function Post(ByVal Page As String, ParamArray Fields() As String) As String

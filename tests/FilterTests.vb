@@ -115,7 +115,7 @@ Public Class FilterTests
         Assert.Contains("<B>Region</B></FONT> <FONT COLOR=Teal><B>Equals</B></FONT> West", Boss.Get("ViewEditBaseFilters.aspx?UserID=hank"))
 
         Dim Hank As Browser = Browser.LogOn(App.Port, "hank", "admin")
-        Dim ReportID As String = ReportTests.SaveReport(Hank, SourceID, "Regions", "D", "NA", "Region|A|N|N", "Amount|N|N|Y")
+        Dim ReportID As String = ReportTests.SaveReport(Hank, SourceID, "Regions", "Detail", "NA", "Region|A|N|N", "Amount|N|N|Y")
         Dim Report As String = ReportTests.Generate(Hank, SourceID, ReportID, "", "ViewPrint")
         Assert.Contains("300.00", Report)
         Assert.DoesNotContain("East", Report)

@@ -1,0 +1,4 @@
+// The print button of a report shown in the browser.
+function printReport() {
+  window.print();
+}
