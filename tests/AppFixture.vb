@@ -45,6 +45,9 @@ Public Class AppFixture
         Dim Web As String = Path.Combine(Folder, "web")
         Directory.CreateDirectory(Folder)
         Run("cp", "-r " & Q(Path.Combine(Top, "src")) & " " & Q(Web), Top)
+        For Each Left As String In Directory.GetFiles(Path.Combine(Web, "TEMP"), "{*")
+            File.Delete(Left)
+        Next
         Dim Config As String = Path.Combine(Web, "Web.config")
         Dim Text As String = File.ReadAllText(Config).Replace("Database=ezwebreports;", "Database=" & TestDatabase & ";")
         If WindowsSecurity Then

@@ -101,6 +101,10 @@ Public Class GenerateTests
         Dim Boss As Browser = Browser.LogOn(App.Port, "boss", "admin")
         Dim ReportID As String = ReportTests.SaveReport(Boss, SourceID, "Pdf", "Detail", "NA", "Region|A|N|N", "Amount|N|N|Y")
         Assert.StartsWith("%PDF", Text(Download(Boss, SourceID, ReportID, "PDF", ".PDF")))
+        ' a file that is not downloaded is removed before the next report
+        Assert.Contains("Report Generation Complete.", ReportTests.Generate(Boss, SourceID, ReportID, "", "PDF"))
+        Boss.Get("DeleteDownloadReport.aspx")
+        Assert.Equal("", String.Join(",", Directory.GetFiles(Path.Combine(App.Work, "web", "TEMP"), "{*").Select(AddressOf Path.GetExtension)))
     End Sub
 
     <Fact>
