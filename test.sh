@@ -7,11 +7,12 @@ cd "$top"
 dotnet build src/ezWebReports.vbproj -nologo -v q -clp:"ErrorsOnly;NoSummary" || exit 1
 dotnet build tests/ezWebReports.Tests.vbproj -nologo -v q -clp:"ErrorsOnly;NoSummary" || exit 1
 runner=$(ls ~/.nuget/packages/xunit.runner.console/2.9.3/tools/net472/xunit.console.exe)
-mono "$runner" tests/bin/Debug/net48/ezWebReports.Tests.dll -noshadow -noappdomain -xml tests/bin/results.xml "$@"
-code=$?
+rm -f tests/bin/results.xml
+timeout 1800 mono "$runner" tests/bin/Debug/net48/ezWebReports.Tests.dll -noshadow -noappdomain -xml tests/bin/results.xml "$@"
+[ -f tests/bin/results.xml ] || { echo "0 passed, 1 failed"; exit 1; }
 total=$(grep -o '<assembly [^>]*' tests/bin/results.xml | grep -o ' total="[0-9]*"' | grep -o '[0-9]*')
 failed=$(grep -o '<assembly [^>]*' tests/bin/results.xml | grep -o ' failed="[0-9]*"' | grep -o '[0-9]*')
 errors=$(grep -o '<assembly [^>]*' tests/bin/results.xml | grep -o ' errors="[0-9]*"' | grep -o '[0-9]*')
 skipped=$(grep -o '<assembly [^>]*' tests/bin/results.xml | grep -o ' skipped="[0-9]*"' | grep -o '[0-9]*')
 echo "$((total - failed - skipped)) passed, $((failed + errors)) failed"
-exit $code
+[ "$total" -gt 0 ] && [ $((failed + errors)) -eq 0 ]
