@@ -51,7 +51,6 @@ Namespace eInfoDesigns.dbProvider.MySqlClient
             Inner.Open()
         End Sub
 
-        ' A connection may be closed again after it was disposed.
         Public Sub Close() Implements IDbConnection.Close
             Inner.Close()
         End Sub
@@ -62,6 +61,8 @@ Namespace eInfoDesigns.dbProvider.MySqlClient
             Return Command
         End Function
 
+        ' Disposing closes the connection and leaves it usable: the pages close a connection again
+        ' after disposing it (ChangePassword).
         Public Sub Dispose() Implements IDisposable.Dispose
             Inner.Close()
         End Sub
