@@ -6,6 +6,8 @@ top=$(cd "$(dirname "$0")" && pwd)
 cd "$top"
 dotnet build src/ezWebReports.vbproj -nologo -v q -clp:"ErrorsOnly;NoSummary" || exit 1
 dotnet build tests/ezWebReports.Tests.vbproj -nologo -v q -clp:"ErrorsOnly;NoSummary" || exit 1
+# the tests reach MariaDB before they start the program
+mysqladmin -uroot status >/dev/null 2>&1 || service mariadb start >/dev/null
 runner=$(ls ~/.nuget/packages/xunit.runner.console/2.9.3/tools/net472/xunit.console.exe)
 rm -f tests/bin/results.xml
 timeout 1800 mono "$runner" tests/bin/Debug/net48/ezWebReports.Tests.dll -noshadow -noappdomain -xml tests/bin/results.xml "$@"
