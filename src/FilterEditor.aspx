@@ -35,7 +35,6 @@ function initEditor() {
   document.EditorForm.DataSourceList.disabled = isBase;
   document.EditorForm.FilterList.disabled = isBase;
   document.getElementById('FilterNameSPAN').innerHTML = filterName;
-  for (var i = 0; i < numFilters; i++) filterFieldIndex[i] = filterFieldIndex[i] || 0;
   var others = ['SaveAsButton', 'RenameButton', 'DeleteButton', 'SendToButton'];
   for (var i = 0; i < others.length; i++) document.getElementById(others[i]).style.display = isBase ? 'none' : '';
   drawFilter();

@@ -52,7 +52,8 @@ Public Class AppFixture
         Dim Text As String = File.ReadAllText(Config).Replace("Database=ezwebreports;", "Database=" & TestDatabase & ";")
         If WindowsSecurity Then
             Text = Text.Replace("""UseWindowsSecurity"" value=""N""", """UseWindowsSecurity"" value=""Y""")
-            File.WriteAllText(Path.Combine(Folder, "htpasswd"), "boss:" & Run("openssl", "passwd -apr1 secret", Top).Trim() & vbLf & "stranger:" & Run("openssl", "passwd -apr1 secret", Top).Trim() & vbLf)
+            Dim Hash As String = Run("openssl", "passwd -apr1 secret", Top).Trim()
+            File.WriteAllText(Path.Combine(Folder, "htpasswd"), "boss:" & Hash & vbLf & "stranger:" & Hash & vbLf)
         End If
         File.WriteAllText(Config, Text)
         Run("bash", Q(Path.Combine(Top, "start.sh")), Top, Env(Folder, OnPort, WindowsSecurity))
@@ -136,17 +137,13 @@ Public Class Browser
         Return Client.GetAsync(Address & Page).Result
     End Function
 
-    Public Function Post(ByVal Page As String, ParamArray Fields() As String) As String
-        Return Send(Page, Fields).Content.ReadAsStringAsync().Result
-    End Function
-
     ' Posts Fields, given as name, value, name, value...
-    Public Function Send(ByVal Page As String, ParamArray Fields() As String) As HttpResponseMessage
+    Public Function Post(ByVal Page As String, ParamArray Fields() As String) As String
         Dim Pairs As New List(Of KeyValuePair(Of String, String))
         For i As Integer = 0 To Fields.Length - 1 Step 2
             Pairs.Add(New KeyValuePair(Of String, String)(Fields(i), Fields(i + 1)))
         Next
-        Return Client.PostAsync(Address & Page, New FormUrlEncodedContent(Pairs)).Result
+        Return Client.PostAsync(Address & Page, New FormUrlEncodedContent(Pairs)).Result.Content.ReadAsStringAsync().Result
     End Function
 
     Public Shared Function LogOn(ByVal Port As Integer, ByVal UserID As String, ByVal Password As String) As Browser
