@@ -115,7 +115,7 @@ Public Class ChangePassword
                If IsDBNull(oDataReader("Password")) = True Then
                   sOldPassword = ""
                Else
-                  sOldPassword = Trim(oDataReader("Password"))
+                  sOldPassword = oDataReader("Password")
                End If
 
                If DecryptData(sOldPassword, Request.Form("OldPassword")) <> "Invalid Key!" Then

@@ -215,7 +215,7 @@ Public Class Logon
                 If IsDBNull(Rdr("Password")) Then
                     Password = ""
                 Else
-                    Password = Trim(Rdr("Password"))
+                    Password = Rdr("Password")
                 End If
 
                 If DecryptData(Password, Trim(Request.Form("Password"))) <> "Invalid Key!" Then
