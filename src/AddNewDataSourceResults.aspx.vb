@@ -38,6 +38,12 @@ Public Class AddNewDataSourceResults
 
             Response.Write("<BR>" & vbCrLf)
 
+            'The table/view name goes into the data source's SQL, so it must be a name
+            If Not IsTableViewName(Request.Form("TableViewName")) Then
+                Response.Write("<BR><BR><B>The Table/View Name " & Server.HtmlEncode(Request.Form("TableViewName")) & " is not a valid name. &nbsp;Please enter the name of a table or view.</B>")
+                Exit Sub
+            End If
+
             'Get the data source name in the request form
             'Form contains value, so add the new data source
             Dim strQuoteChar As String
@@ -48,11 +54,11 @@ Public Class AddNewDataSourceResults
 
             'Make sure that the requested Data Source Name does not already exist
             Dim rdr1 As IDataReader
-            cmd1.CommandText = "SELECT DataSourceID,DataSourceName FROM DataSource WHERE DataSourceName = '" & Replace(LCase(Request.Form("DataSourceName")), "'", "''") & "'"
+            cmd1.CommandText = "SELECT DataSourceID,DataSourceName FROM DataSource WHERE DataSourceName = '" & Replace(Request.Form("DataSourceName"), "'", "''") & "'"
             rdr1 = cmd1.ExecuteReader
             If rdr1.Read Then
                 'Requested Data Source Name already exists
-                Response.Write("<BR><BR><B>The Data Source " & Request.Form("DataSourceName") & " already exists. &nbsp;Please select another Data Source Name.</B>")
+                Response.Write("<BR><BR><B>The Data Source " & Server.HtmlEncode(Request.Form("DataSourceName")) & " already exists. &nbsp;Please select another Data Source Name.</B>")
                 rdr1.Close()
                 rdr1 = Nothing
                 conn1.Close()
@@ -66,7 +72,7 @@ Public Class AddNewDataSourceResults
 
             cmd1.CommandText = "INSERT INTO DataSource (DataSourceID,DataSourceName,DataProviderID,TableViewName,ConnectionString,IsOnline) " & _
                 " VALUES('" & strNewDataSourceID & "','" & Replace(Request.Form("DataSourceName"), "'", "''") & "','" & Replace(Request.Form("DataProviderID"), "'", "''") & _
-                       "','" & Replace(Request.Form("TableViewName"), "'", "''") & "','" & Replace(Replace(Request.Form("ConnectionString"), "\", "/"), "'", "''") & "','Y')"
+                       "','" & Replace(Request.Form("TableViewName"), "'", "''") & "'," & AddSQLParameter(cmd1, strQuoteChar, Request.Form("ConnectionString")) & ",'Y')"
             cmd1.ExecuteNonQuery()
             UpdateDateTimeField(cmd1, strQuoteChar, "DataSource", "LastRefreshedDate", "DataSourceID='" & strNewDataSourceID & "'", Now)
 
@@ -149,19 +155,22 @@ Public Class AddNewDataSourceResults
                 conn1.Dispose()
                 cmd1.Dispose()
 
-                Response.Write("<BR><B>The Data Source '" & Request.Form("DataSourceName") & "' has been added.</B>" & vbCrLf)
+                Response.Write("<BR><B>The Data Source '" & Server.HtmlEncode(Request.Form("DataSourceName")) & "' has been added.</B>" & vbCrLf)
                 Response.Write("<BR><BR><BR><INPUT TYPE=BUTTON CLASS=BUTTON VALUE='Add Another Data Source' ONCLICK=JavaScript:document.location.href='AddNewDataSource.aspx';> &nbsp; <INPUT TYPE=BUTTON CLASS=BUTTON VALUE='View/Edit Data Sources' ONCLICK=JavaScript:document.location.href='ViewEditDataSources.aspx';>")
 
             Catch
                 'Could not connect using the supplied connection string.
-                'Remove the data source and display a message
+                'Remove the data source, with any columns already added, and display a message
+                If Not conn2 Is Nothing Then conn2.Close()
+                cmd1.CommandText = "DELETE FROM DataSourceColumns WHERE DataSourceID = '" & strNewDataSourceID & "'"
+                cmd1.ExecuteNonQuery()
                 cmd1.CommandText = "DELETE FROM DataSource WHERE DataSourceID = '" & strNewDataSourceID & "'"
                 cmd1.ExecuteNonQuery()
                 conn1.Close()
                 conn1.Dispose()
                 cmd1.Dispose()
-                Response.Write("<BR><B>Unable to Connect to the Data Source using the Connection String:</B><BR><BR>" & Request.Form("ConnectionString") & vbCrLf)
-                Response.Write("<BR><BR><BR><B>The Data Source '" & Request.Form("DataSourceName") & "' was not added.</BR>" & vbCrLf)
+                Response.Write("<BR><B>Unable to Connect to the Data Source using the Connection String:</B><BR><BR>" & Server.HtmlEncode(Request.Form("ConnectionString")) & vbCrLf)
+                Response.Write("<BR><BR><BR><B>The Data Source '" & Server.HtmlEncode(Request.Form("DataSourceName")) & "' was not added.</BR>" & vbCrLf)
             End Try
 
         Catch

@@ -53,7 +53,7 @@ Public Class AddNewUserResults
             rdr = cmd.ExecuteReader()
             If rdr.Read Then
                 'Requested User ID already exists
-                Response.Write("<BR><BR><B>The User ID " & Request.Form("UserID") & " already exists. &nbsp;Please select a different User ID.</B>")
+                Response.Write("<BR><BR><B>The User ID " & Server.HtmlEncode(Request.Form("UserID")) & " already exists. &nbsp;Please select a different User ID.</B>")
                 rdr.Close()
                 rdr = Nothing
                 conn.Close()
@@ -100,11 +100,11 @@ Public Class AddNewUserResults
             conn.Dispose()
             cmd.Dispose()
 
-            Response.Write("<BR><B>User '" & Request.Form("Name") & "' has been added with the User ID '" & Request.Form("UserID") & "'.</B>" & vbCrLf)
+            Response.Write("<BR><B>User '" & Server.HtmlEncode(Request.Form("Name")) & "' has been added with the User ID '" & Server.HtmlEncode(Request.Form("UserID")) & "'.</B>" & vbCrLf)
             If ApplicationUsesWindowsSecurity = "N" Then
                 Response.Write("<BR><BR><B>The initial password for this new user is: &nbsp; <FONT COLOR=Red SIZE=+1>" & strPassword & "</FONT></B>" & vbCrLf)
             End If
-            Response.Write("<BR><BR><BR><INPUT TYPE=BUTTON CLASS=BUTTON VALUE='Add Another New User' ONCLICK=JavaScript:document.location.href='AddNewUser.aspx';> &nbsp; <INPUT TYPE=BUTTON CLASS=BUTTON VALUE='View/Edit This User' ONCLICK=JavaScript:document.location.href='ViewEditUsers.aspx?UserID=" & Request.Form("UserID") & "';>")
+            Response.Write("<BR><BR><BR><INPUT TYPE=BUTTON CLASS=BUTTON VALUE='Add Another New User' ONCLICK=JavaScript:document.location.href='AddNewUser.aspx';> &nbsp; <INPUT TYPE=BUTTON CLASS=BUTTON VALUE='View/Edit This User' ONCLICK=JavaScript:document.location.href='ViewEditUsers.aspx?UserID=" & Server.UrlEncode(Request.Form("UserID")) & "';>")
 
         Catch
             Session("Err.Number") = Err.Number

@@ -81,7 +81,7 @@ Public Class ChangePassword
                Response.Write("</TR>" & vbCrLf)
 
                Response.Write("<TR>" & vbCrLf)
-               Response.Write("<TD COLSPAN=2>&nbsp;<INPUT TYPE=HIDDEN NAME=Expired VALUE='" & Request.QueryString("Expired") & "'></TD>" & vbCrLf)
+               Response.Write("<TD COLSPAN=2>&nbsp;<INPUT TYPE=HIDDEN NAME=Expired VALUE='" & Server.HtmlEncode(Request.QueryString("Expired")) & "'></TD>" & vbCrLf)
                Response.Write("</TR>" & vbCrLf)
 
                Response.Write("<TR>" & vbCrLf)
@@ -106,7 +106,7 @@ Public Class ChangePassword
                oDBCommand.Connection = oDBConnection
 
                oDBCommand.CommandText = "SELECT UserID,Password FROM Users" & _
-                                         " WHERE UserID = '" & LCase(Session("User.UserID")) & "'"
+                                         " WHERE UserID = " & AddSQLParameter(oDBCommand, sWork, LCase(Session("User.UserID")))
 
                oDataReader = oDBCommand.ExecuteReader
 
@@ -122,7 +122,7 @@ Public Class ChangePassword
 
                   oDataReader.Close()
 
-                  oDBCommand.CommandText = "UPDATE Users SET Password = " & sWork & " WHERE UserID = '" & Session("User.UserID") & "'"
+                  oDBCommand.CommandText = "UPDATE Users SET Password = " & sWork & " WHERE UserID = "
                   oParameter = oDBCommand.CreateParameter()
                   oParameter.ParameterName = sWork
 
@@ -144,8 +144,9 @@ Public Class ChangePassword
                   oParameter.Direction = ParameterDirection.Input
                   oDBCommand.Parameters.Clear()
                   oDBCommand.Parameters.Add(oParameter)
+                  oDBCommand.CommandText &= AddSQLParameter(oDBCommand, sWork, Session("User.UserID"))
                   oDBCommand.ExecuteNonQuery()
-                  UpdateDateTimeField(oDBCommand, sWork, "Users", "PasswordChangeDate", "UserID='" & Session("User.UserID") & "'", Now())
+                  UpdateDateTimeField(oDBCommand, sWork, "Users", "PasswordChangeDate", "UserID=", Now(), Session("User.UserID"))
 
                   oDBConnection.Close()
                   oDBCommand.Dispose()

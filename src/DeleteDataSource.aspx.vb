@@ -115,12 +115,12 @@ Public Class DeleteDataSource
                   oDBCommand.CommandText = "DELETE FROM DataSource WHERE DataSourceID = '" & Replace(sDataSourceID, "'", "''") & "'"
                   oDBCommand.ExecuteNonQuery()
 
-                  Response.Write("<BR><B>Data Source '" & sDataSourceName & "' has been deleted.</B>")
+                  Response.Write("<BR><B>Data Source '" & Server.HtmlEncode(sDataSourceName) & "' has been deleted.</B>")
                   Response.Write("<BR><BR><BR><INPUT TYPE=BUTTON CLASS=BUTTON VALUE='Return to View/Edit Data Sources' ONCLICK=JavaScript:document.location.href='ViewEditDataSources.aspx';>")
 
                Else
 
-                  Response.Write("<BR><B>Data Source ID '" & sDataSourceID & "' does not exist.</B>")
+                  Response.Write("<BR><B>Data Source ID '" & Server.HtmlEncode(sDataSourceID) & "' does not exist.</B>")
                   Response.Write("<BR><BR><BR><INPUT TYPE=BUTTON CLASS=BUTTON VALUE='Return to View/Edit Data Sources' ONCLICK=JavaScript:document.location.href='ViewEditDataSources.aspx';>")
 
                End If

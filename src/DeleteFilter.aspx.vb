@@ -19,6 +19,7 @@ Public Class DeleteFilter
       Dim sFilterID As String
       Dim sFilterName As String
       Dim sMessage As String
+      Dim sMarker As String
 
       Dim sbSQL As New StringBuilder("")
 
@@ -29,7 +30,8 @@ Public Class DeleteFilter
          Try
             GetDataObjects(ApplicationDataProviderName, _
                            oDBConnection, _
-                           oDBCommand)
+                           oDBCommand, _
+                           sMarker)
 
             oDBConnection.ConnectionString = ApplicationConnectionString
             oDBConnection.Open()
@@ -39,7 +41,7 @@ Public Class DeleteFilter
 
             sbSQL.Remove(0, sbSQL.Length)
             sbSQL.Append("SELECT FilterName,DataSourceID FROM Filter" & _
-                         " WHERE UserID='" & Session("User.UserID") & "'" & _
+                         " WHERE UserID=" & AddSQLParameter(oDBCommand, sMarker, Session("User.UserID")) & _
                          " AND FilterID='" & Replace(sFilterID, "'", "''") & "'")
 
             oDBCommand.CommandText = sbSQL.ToString()
@@ -51,6 +53,7 @@ Public Class DeleteFilter
                sFilterName = oDataReader("FilterName")
                sDataSourceID = oDataReader("DataSourceID")
                oDataReader.Close()
+               oDBCommand.Parameters.Clear()
 
                'Delete the filter criteria, if any.
                sbSQL.Remove(0, sbSQL.Length)
@@ -65,11 +68,11 @@ Public Class DeleteFilter
                oDBCommand.ExecuteNonQuery()
 
                oDBConnection.Close()
-               sMessage = "The Filter <B>" & sFilterName & "</B> has been deleted."
+               sMessage = "The Filter <B>" & Server.HtmlEncode(sFilterName) & "</B> has been deleted."
             Else
                oDataReader.Close()
                oDBConnection.Close()
-               sMessage = "The Filter <B>" & sFilterName & "</B> has been deleted."
+               sMessage = "The Filter was not deleted because it could not be found."
             End If
 
             oDataReader = Nothing
@@ -88,7 +91,7 @@ Public Class DeleteFilter
          Response.Write("<SCRIPT LANGUAGE=JavaScript>" & vbCrLf)
          Response.Write("function callParent()" & vbCrLf)
          Response.Write("{" & vbCrLf)
-         Response.Write("window.parent.showMessageBox('" & sMessage & "','DeleteFilter;" & sFilterID & "',true)" & vbCrLf)
+         Response.Write("window.parent.showMessageBox('" & MakeJSText(sMessage) & "','DeleteFilter;" & MakeJSText(sFilterID) & "',true)" & vbCrLf)
          Response.Write("}" & vbCrLf)
          Response.Write("</SCRIPT>" & vbCrLf)
          Response.Write("</HEAD>" & vbCrLf)

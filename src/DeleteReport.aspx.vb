@@ -19,6 +19,7 @@ Public Class DeleteReport
       Dim sReportID As String
       Dim sReportName As String
       Dim sMessage As String
+      Dim sMarker As String
 
       Dim sbSQL As New StringBuilder("")
 
@@ -29,7 +30,8 @@ Public Class DeleteReport
          Try
             GetDataObjects(ApplicationDataProviderName, _
                            oDBConnection, _
-                           oDBCommand)
+                           oDBCommand, _
+                           sMarker)
 
             oDBConnection.ConnectionString = ApplicationConnectionString
             oDBConnection.Open()
@@ -39,7 +41,7 @@ Public Class DeleteReport
 
             sbSQL.Remove(0, sbSQL.Length)
             sbSQL.Append("SELECT ReportName,DataSourceID FROM Report" & _
-                         " WHERE UserID='" & Session("User.UserID") & "'" & _
+                         " WHERE UserID=" & AddSQLParameter(oDBCommand, sMarker, Session("User.UserID")) & _
                          " AND ReportID='" & Replace(sReportID, "'", "''") & "'")
 
             oDBCommand.CommandText = sbSQL.ToString()
@@ -51,6 +53,7 @@ Public Class DeleteReport
                sReportName = oDataReader("ReportName")
                sDataSourceID = oDataReader("DataSourceID")
                oDataReader.Close()
+               oDBCommand.Parameters.Clear()
 
                'Delete any detail.
                sbSQL.Remove(0, sbSQL.Length)
@@ -70,13 +73,15 @@ Public Class DeleteReport
                oDBCommand.CommandText = sbSQL.ToString()
                oDBCommand.ExecuteNonQuery()
 
+               sMessage = "The Report <B>" & Server.HtmlEncode(sReportName) & "</B> has been deleted."
+            Else
+               sMessage = "The Report was not deleted because it could not be found."
             End If
 
             oDBConnection.Close()
             oDataReader = Nothing
             oDBCommand.Dispose()
             oDBConnection.Dispose()
-            sMessage = "The Report <B>" & sReportName & "</B> has been deleted."
 
          Catch
             sMessage = "An error occurred when deleting the Report.  Please try again."
@@ -89,7 +94,7 @@ Public Class DeleteReport
          Response.Write("<SCRIPT LANGUAGE=JavaScript>" & vbCrLf)
          Response.Write("function callParent()" & vbCrLf)
          Response.Write("{" & vbCrLf)
-         Response.Write("window.parent.showMessageBox('" & sMessage & "','DeleteReport;" & sReportID & "',true)" & vbCrLf)
+         Response.Write("window.parent.showMessageBox('" & MakeJSText(sMessage) & "','DeleteReport;" & MakeJSText(sReportID) & "',true)" & vbCrLf)
          Response.Write("}" & vbCrLf)
          Response.Write("</SCRIPT>" & vbCrLf)
          Response.Write("</HEAD>" & vbCrLf)

@@ -109,12 +109,12 @@ Public Class DeleteUser
                   oDBCommand.CommandText = "DELETE FROM Users WHERE UserID = '" & Replace(sUserID, "'", "''") & "'"
                   oDBCommand.ExecuteNonQuery()
 
-                  Response.Write("<BR><B>User '" & sName & "' (" & sUserID & ") has been deleted.</B>")
+                  Response.Write("<BR><B>User '" & Server.HtmlEncode(sName) & "' (" & Server.HtmlEncode(sUserID) & ") has been deleted.</B>")
                   Response.Write("<BR><BR><BR><INPUT TYPE=BUTTON CLASS=BUTTON VALUE='Return to View/Edit Users' ONCLICK=JavaScript:document.location.href='ViewEditUsers.aspx';>")
 
                Else
 
-                  Response.Write("<BR><B>User ID '" & sUserID & "' does not exist.</B>")
+                  Response.Write("<BR><B>User ID '" & Server.HtmlEncode(sUserID) & "' does not exist.</B>")
                   Response.Write("<BR><BR><BR><INPUT TYPE=BUTTON CLASS=BUTTON VALUE='Return to View/Edit Users' ONCLICK=JavaScript:document.location.href='ViewEditUsers.aspx';>")
 
                End If
@@ -129,6 +129,8 @@ Public Class DeleteUser
          Session("Err.Number") = Err.Number
          Session("Err.Erl") = Err.Erl
          Session("Err.Description") = Err.Description
+         If Not oDBConnection Is Nothing Then oDBConnection.Close()
+         If Not oDBConnection1 Is Nothing Then oDBConnection1.Close()
          Response.Clear()
          Server.Execute("DisplayError.aspx")
       End Try

@@ -4,3 +4,8 @@ function moveDiv(id, left, top) {
   div.style.left = left + 'px';
   div.style.top = top + 'px';
 }
+
+// Used by dd() for the values of the drill-down form's fields, which it writes as quoted attributes.
+function escapeAttribute(text) {
+  return String(text).replace(/&/g, '&amp;').replace(/'/g, '&#39;').replace(/</g, '&lt;');
+}

@@ -41,7 +41,12 @@ function fillList(list, names, values, selected) {
   }
 }
 
+// text as HTML, for an element's content or a quoted attribute
+function escapeHTML(text) {
+  return String(text).replace(/&/g, '&amp;').replace(/</g, '&lt;').replace(/>/g, '&gt;').replace(/"/g, '&quot;');
+}
+
 // the HTML of an OPTION
 function option(value, text, selected) {
-  return '<OPTION VALUE="' + value + '"' + (selected ? ' SELECTED' : '') + '>' + text + '</OPTION>';
+  return '<OPTION VALUE="' + escapeHTML(value) + '"' + (selected ? ' SELECTED' : '') + '>' + escapeHTML(text) + '</OPTION>';
 }

@@ -29,12 +29,12 @@ function initEditor() {
   if (typeof initFilterList == 'function') initFilterList();
   initFilter();
   var isBase = (filterType == 'B');
-  document.getElementById('HeaderTD').innerHTML = isBase ? 'EDIT BASE FILTER FOR ' + userName.toUpperCase() : 'EDIT FILTERS';
+  document.getElementById('HeaderTD').innerHTML = isBase ? 'EDIT BASE FILTER FOR ' + escapeHTML(userName.toUpperCase()) : 'EDIT FILTERS';
   fillList(document.EditorForm.DataSourceList, dataSourceNameList, dataSourceIDList, dataSourceID);
   fillList(document.EditorForm.FilterList, filterNameList, filterIDList, filterID);
   document.EditorForm.DataSourceList.disabled = isBase;
   document.EditorForm.FilterList.disabled = isBase;
-  document.getElementById('FilterNameSPAN').innerHTML = filterName;
+  document.getElementById('FilterNameSPAN').innerHTML = escapeHTML(filterName);
   var others = ['SaveAsButton', 'RenameButton', 'DeleteButton', 'SendToButton'];
   for (var i = 0; i < others.length; i++) document.getElementById(others[i]).style.display = isBase ? 'none' : '';
   drawFilter();
@@ -75,10 +75,10 @@ function drawFilter() {
     html += '</SELECT></TD><TD>';
     var values = String(filterParameters[row]).split(',');
     if (isBetween(row)) {
-      html += '<INPUT NAME=Value' + row + ' STYLE="width:100px" VALUE="' + values[0] + '" onChange="readRow(' + row + ')"> and ' +
-        '<INPUT NAME=SecondValue' + row + ' STYLE="width:100px" VALUE="' + (values[1] || '') + '" onChange="readRow(' + row + ')">';
+      html += '<INPUT NAME=Value' + row + ' STYLE="width:100px" VALUE="' + escapeHTML(values[0]) + '" onChange="readRow(' + row + ')"> and ' +
+        '<INPUT NAME=SecondValue' + row + ' STYLE="width:100px" VALUE="' + escapeHTML(values[1] || '') + '" onChange="readRow(' + row + ')">';
     } else {
-      html += '<INPUT NAME=Value' + row + ' STYLE="width:220px" VALUE="' + filterParameters[row] + '" onChange="readRow(' + row + ')">';
+      html += '<INPUT NAME=Value' + row + ' STYLE="width:220px" VALUE="' + escapeHTML(filterParameters[row]) + '" onChange="readRow(' + row + ')">';
     }
     if (fieldHasLookupList[field]) html += ' <INPUT TYPE=BUTTON CLASS=Button VALUE="Pick" onClick="loadLookupList(' + row + ')">';
     html += '<SPAN ID=LookupSPAN' + row + '></SPAN></TD><TD><INPUT TYPE=BUTTON CLASS=Button VALUE="Remove" onClick="removeRow(' + row + ')"></TD></TR>';
@@ -150,7 +150,7 @@ function lookupListLoaded(row) {
   for (var i = 0; i < table.rows.length; i++) {
     var cell = table.rows[i].cells[0];
     if (i == 0 && cell.tagName == 'TD' && cell.innerHTML == 'Error') break;
-    if (cell.tagName == 'TD') fieldLookupValues[field].push(cell.innerHTML);
+    if (cell.tagName == 'TD') fieldLookupValues[field].push(cell.innerText);
   }
   var html = ' <SELECT NAME=Lookup' + row + ' onChange="pickLookupValue(' + row + ')">' + option('', '(pick a value)', true);
   for (var i = 0; i < fieldLookupValues[field].length; i++) html += option(fieldLookupValues[field][i], fieldLookupValues[field][i], false);

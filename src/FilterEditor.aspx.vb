@@ -14,6 +14,7 @@ Public Class FilterEditor
         Dim DB As IDbCommand ' database command object
         Dim dbConn As IDbConnection ' database connection object
         Dim rsData As IDataReader ' database recordset object
+        Dim Marker As String ' the provider's parameter marker
 
         Dim UserID As String
         Dim UserName As String
@@ -38,7 +39,7 @@ Public Class FilterEditor
             End If
 
             ' create a new database connection and command object
-            Call GetDataObjects(ApplicationDataProviderName, dbConn, DB, "?")
+            Call GetDataObjects(ApplicationDataProviderName, dbConn, DB, Marker)
 
             ' set the database connection's connection string
             dbConn.ConnectionString = ApplicationConnectionString
@@ -67,6 +68,8 @@ Public Class FilterEditor
                 ' filter ID that was selected
                 If FilterID = "" Then FilterID = Session("LastFilterID")
             Else
+                ' only an administrator edits the base filters of the users
+                If Session("User.SecurityLevel") <> "A" Then Throw New UnauthorizedAccessException("You do not have permissions to access this page.")
                 UserID = CType(Request.QueryString("UserID"), String)
 
                 ' get the Data Source Name that we will need later
@@ -105,8 +108,8 @@ Public Class FilterEditor
             UserName = rsData("Name")
             rsData.Close()
 
-            Response.Write("userID = '" & UserID & "';" & vbCrLf)
-            Response.Write("userName = '" & UserName & "';" & vbCrLf)
+            Response.Write("userID = '" & MakeJSText(UserID) & "';" & vbCrLf)
+            Response.Write("userName = '" & MakeJSText(UserName) & "';" & vbCrLf)
 
             ' initialize the data source list
             If Request.QueryString("FilterType") <> "B" Then
@@ -116,7 +119,7 @@ Public Class FilterEditor
                 If Session("User.AccessAllDataSources") = "Y" Then
                     SQL.Append("SELECT DataSourceID,DataSourceName FROM DataSource ORDER BY DataSourceName")
                 Else
-                    SQL.Append("SELECT uds.DataSourceID,ds.DataSourceName FROM UserDataSource uds INNER JOIN DataSource ds ON uds.DataSourceID = ds.DataSourceID WHERE uds.UserID = '" & Session("User.UserID") & "' ORDER BY ds.DataSourceName")
+                    SQL.Append("SELECT uds.DataSourceID,ds.DataSourceName FROM UserDataSource uds INNER JOIN DataSource ds ON uds.DataSourceID = ds.DataSourceID WHERE uds.UserID = " & AddSQLParameter(DB, Marker, Session("User.UserID")) & " ORDER BY ds.DataSourceName")
                 End If
 
                 DB.CommandText = SQL.ToString()
@@ -127,23 +130,28 @@ Public Class FilterEditor
                 Response.Write("function initDataSourceList()" & vbCrLf)
                 Response.Write("{" & vbCrLf)
                 i = 0
+                Dim DataSourceFound As Boolean = False
                 Do While rsData.Read()
                     If (DataSourceID = "") And (i = 0) Then
                         DataSourceID = rsData("DataSourceID")
                     End If
-                    Response.Write("dataSourceIDList[" & CStr(i) & "] = '" & rsData("DataSourceID") & "';" & vbCrLf)
-                    Response.Write("dataSourceNameList[" & CStr(i) & "] = '" & rsData("DataSourceName") & "';" & vbCrLf)
+                    If DataSourceID = rsData("DataSourceID") Then DataSourceFound = True
+                    Response.Write("dataSourceIDList[" & CStr(i) & "] = '" & MakeJSText(rsData("DataSourceID")) & "';" & vbCrLf)
+                    Response.Write("dataSourceNameList[" & CStr(i) & "] = '" & MakeJSText(rsData("DataSourceName")) & "';" & vbCrLf)
                     i = i + 1
                 Loop
-                Response.Write("dataSourceID = '" & DataSourceID & "';" & vbCrLf)
+                ' a data source that the user may not see shows no columns
+                If Not DataSourceFound Then DataSourceID = ""
+                Response.Write("dataSourceID = '" & MakeJSText(DataSourceID) & "';" & vbCrLf)
                 Response.Write("}" & vbCrLf)
                 rsData.Close()
+                DB.Parameters.Clear()
             Else
                 Response.Write("function initDataSourceList()" & vbCrLf)
                 Response.Write("{" & vbCrLf)
-                Response.Write("dataSourceIDList[0] = '" & DataSourceID & "';" & vbCrLf)
-                Response.Write("dataSourceNameList[0] = '" & DataSourceName & "';" & vbCrLf)
-                Response.Write("dataSourceID = '" & DataSourceID & "';" & vbCrLf)
+                Response.Write("dataSourceIDList[0] = '" & MakeJSText(DataSourceID) & "';" & vbCrLf)
+                Response.Write("dataSourceNameList[0] = '" & MakeJSText(DataSourceName) & "';" & vbCrLf)
+                Response.Write("dataSourceID = '" & MakeJSText(DataSourceID) & "';" & vbCrLf)
                 Response.Write("}" & vbCrLf)
             End If
 
@@ -167,10 +175,10 @@ Public Class FilterEditor
 
                 fld(i) = rsData("ColumnName")
 
-                Response.Write("fieldList[" & CStr(i) & "] = '" & rsData("Description") & "';" & vbCrLf)
-                Response.Write("fieldNames[" & CStr(i) & "] = '" & rsData("ColumnName") & "';" & vbCrLf)
-                Response.Write("fieldHeading[" & CStr(i) & "] = '" & rsData("Heading") & "';" & vbCrLf)
-                Response.Write("fieldType[" & CStr(i) & "] = '" & rsData("DataType") & "';" & vbCrLf)
+                Response.Write("fieldList[" & CStr(i) & "] = '" & MakeJSText(rsData("Description")) & "';" & vbCrLf)
+                Response.Write("fieldNames[" & CStr(i) & "] = '" & MakeJSText(rsData("ColumnName")) & "';" & vbCrLf)
+                Response.Write("fieldHeading[" & CStr(i) & "] = '" & MakeJSText(rsData("Heading")) & "';" & vbCrLf)
+                Response.Write("fieldType[" & CStr(i) & "] = '" & MakeJSText(rsData("DataType")) & "';" & vbCrLf)
                 Response.Write("fieldWidths[" & CStr(i) & "] = " & rsData("Width") & ";" & vbCrLf)
 
                 Select Case rsData("DataType")
@@ -178,12 +186,12 @@ Public Class FilterEditor
                         Response.Write("fieldAlignment[" & CStr(i) & "] = 'LEFT';" & vbCrLf)
                         Response.Write("fieldCanGroupBy[" & CStr(i) & "] = true;" & vbCrLf)
                         Response.Write("fieldCanTotal[" & CStr(i) & "] = false;" & vbCrLf)
-                        Response.Write("fieldExamples[" & CStr(i) & "] = new Array('" & rsData("ExampleValue1") & "','" & rsData("ExampleValue2") & "','');" & vbCrLf)
+                        Response.Write("fieldExamples[" & CStr(i) & "] = new Array('" & MakeJSText(rsData("ExampleValue1")) & "','" & MakeJSText(rsData("ExampleValue2")) & "','');" & vbCrLf)
                     Case "N"
                         Response.Write("fieldAlignment[" & CStr(i) & "] = 'RIGHT';" & vbCrLf)
                         Response.Write("fieldCanGroupBy[" & CStr(i) & "] = false;" & vbCrLf)
                         Response.Write("fieldCanTotal[" & CStr(i) & "] = true;" & vbCrLf)
-                        Response.Write("fieldExamples[" & CStr(i) & "] = new Array('" & rsData("ExampleValue1") & "','" & rsData("ExampleValue2") & "','');" & vbCrLf)
+                        Response.Write("fieldExamples[" & CStr(i) & "] = new Array('" & MakeJSText(rsData("ExampleValue1")) & "','" & MakeJSText(rsData("ExampleValue2")) & "','');" & vbCrLf)
                 End Select
 
                 If rsData("HasLookupList") = "Y" Then
@@ -207,7 +215,7 @@ Public Class FilterEditor
 
                 ' now fetch the filter list for the current user and selected data source
                 SQL.Remove(0, SQL.Length)
-                SQL.Append("SELECT FilterID,FilterName FROM Filter WHERE UserID='" & Session("User.UserID") & "' AND DataSourceID='" & SqlQuote(DataSourceID) & "' AND FilterType='U' ORDER BY FilterName")
+                SQL.Append("SELECT FilterID,FilterName FROM Filter WHERE UserID=" & AddSQLParameter(DB, Marker, Session("User.UserID")) & " AND DataSourceID='" & SqlQuote(DataSourceID) & "' AND FilterType='U' ORDER BY FilterName")
                 DB.CommandText = SQL.ToString()
 
                 ' create a database data reader object and execute the SQL statement
@@ -222,8 +230,8 @@ Public Class FilterEditor
 
                 i = 1
                 Do While rsData.Read()
-                    Response.Write("filterIDList[" & CStr(i) & "] = '" & rsData("FilterID") & "';" & vbCrLf)
-                    Response.Write("filterNameList[" & CStr(i) & "] = '" & rsData("FilterName") & "';" & vbCrLf)
+                    Response.Write("filterIDList[" & CStr(i) & "] = '" & MakeJSText(rsData("FilterID")) & "';" & vbCrLf)
+                    Response.Write("filterNameList[" & CStr(i) & "] = '" & MakeJSText(rsData("FilterName")) & "';" & vbCrLf)
                     i = i + 1
                     If FilterID = rsData("FilterID") Then
                         FilterFound = True
@@ -233,6 +241,7 @@ Public Class FilterEditor
                 Response.Write("}" & vbCrLf)
                 Response.Write(vbCrLf)
                 rsData.Close()
+                DB.Parameters.Clear()
 
                 If FilterFound = False Then
                     FilterID = ""
@@ -255,8 +264,8 @@ Public Class FilterEditor
                         Response.Write("{" & vbCrLf)
 
                         ' initialize the first item in the filter list object
-                        Response.Write("filterIDList[0] = '" & FilterID & "';" & vbCrLf)
-                        Response.Write("filterNameList[0] = '" & rsData("FilterName") & "';" & vbCrLf)
+                        Response.Write("filterIDList[0] = '" & MakeJSText(FilterID) & "';" & vbCrLf)
+                        Response.Write("filterNameList[0] = '" & MakeJSText(rsData("FilterName")) & "';" & vbCrLf)
 
                         Response.Write("}" & vbCrLf)
                         Response.Write(vbCrLf)
@@ -267,9 +276,9 @@ Public Class FilterEditor
 
                     ReinitFilterRequired = False
 
-                    Response.Write("filterName = '" & rsData("FilterName") & "';" & vbCrLf)
-                    Response.Write("filterID = '" & rsData("FilterID") & "';" & vbCrLf)
-                    Response.Write("filterType = '" & rsData("FilterType") & "';" & vbCrLf)
+                    Response.Write("filterName = '" & MakeJSText(rsData("FilterName")) & "';" & vbCrLf)
+                    Response.Write("filterID = '" & MakeJSText(rsData("FilterID")) & "';" & vbCrLf)
+                    Response.Write("filterType = '" & MakeJSText(rsData("FilterType")) & "';" & vbCrLf)
 
                     rsData.Close()
 
@@ -284,7 +293,7 @@ Public Class FilterEditor
                     i = 0
                     Do While rsData.Read()
                         i = i + 1
-                        Response.Write("filterConjunction[" & CStr(i - 1) & "] = '" & rsData("Conjunction") & "';" & vbCrLf)
+                        Response.Write("filterConjunction[" & CStr(i - 1) & "] = '" & MakeJSText(rsData("Conjunction")) & "';" & vbCrLf)
                         ' get the index of the field from the data source that matches the field in the filter, if one is found.
                         If j > 0 Then
                             FieldIndex = 0
@@ -297,8 +306,8 @@ Public Class FilterEditor
                         End If
                         Response.Write("filterField[" & CStr(i - 1) & "] = fieldList[" & CStr(FieldIndex) & "];" & vbCrLf)
                         Response.Write("filterFieldIndex[" & CStr(i - 1) & "] = " & CStr(FieldIndex) & ";" & vbCrLf)
-                        Response.Write("filterOperator[" & CStr(i - 1) & "] = '" & rsData("Operator") & "';" & vbCrLf)
-                        Response.Write("filterParameters[" & CStr(i - 1) & "] = '" & rsData("Parameters") & "';" & vbCrLf)
+                        Response.Write("filterOperator[" & CStr(i - 1) & "] = '" & MakeJSText(rsData("Operator")) & "';" & vbCrLf)
+                        Response.Write("filterParameters[" & CStr(i - 1) & "] = '" & MakeJSText(rsData("Parameters")) & "';" & vbCrLf)
                     Loop
 
                     Response.Write("numFilters = " & Trim(Format(i, "#0")) & ";" & vbCrLf & vbCrLf)
@@ -340,6 +349,7 @@ Public Class FilterEditor
             Session("Err.Number") = Err.Number
             Session("Err.Erl") = Err.Erl
             Session("Err.Description") = Err.Description
+            If Not dbConn Is Nothing Then dbConn.Close()
             Response.Clear()
             Server.Execute("DisplayError.aspx")
             Exit Sub

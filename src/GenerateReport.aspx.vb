@@ -798,6 +798,7 @@ Public Class GenerateReport
             oConnection2.Close()
             oResultSet = Nothing
             oCommand.Dispose()
+            oCommand2.Dispose()
             oConnection2.Dispose()
             Select Case ReportType.OutputFormat
                 Case "ViewPrint"
@@ -847,6 +848,10 @@ Public Class GenerateReport
                 Response.Write("</SPAN></BODY></HTML>")
             End If
         Catch
+            If Not oConnection Is Nothing Then oConnection.Close()
+            If Not oConnection2 Is Nothing Then oConnection2.Close()
+            If Not ReportType.tw Is Nothing Then ReportType.tw.Close()
+            If Not ReportType.xw Is Nothing Then ReportType.xw.Close()
             If ReportType.OutputFormat = "ViewPrint" Then
                 Session("Err.Number") = Err.Number
                 Session("Err.Erl") = Err.Erl

@@ -35,11 +35,16 @@ Public Class GetLookupList
         Response.Write("<SCRIPT LANGUAGE=JavaScript>" & vbCrLf)
         Response.Write("function callParent()" & vbCrLf)
         Response.Write("{" & vbCrLf)
-        Response.Write("window.parent." & strCallback & ";" & vbCrLf)
+        ' the callback is a call of one of the parent page's functions, such as lookupListLoaded(0)
+        If System.Text.RegularExpressions.Regex.IsMatch(strCallback, "^[A-Za-z_]\w*\([\w,]*\)$") Then
+            Response.Write("window.parent." & strCallback & ";" & vbCrLf)
+        End If
         Response.Write("}" & vbCrLf)
         Response.Write("</SCRIPT>" & vbCrLf)
         Response.Write("<BODY onLoad=callParent()>" & vbCrLf)
         If Not strFieldName = "" Then
+            ' an unknown data source, or one that can't be reached, gives the Error row
+            On Error Resume Next
             GetDataObjects(ApplicationDataProviderName, objConn, objCmd)
             objConn.ConnectionString = ApplicationConnectionString
             objConn.Open()
@@ -75,13 +80,12 @@ Public Class GetLookupList
             strSQLCommand.Remove(0, strSQLCommand.Length)
             strSQLCommand.Append("SELECT LookupValue FROM " & strDataSourceID & "Lookup WHERE ColumnName='" & Replace(strFieldName, "'", "''") & "' ORDER BY LookupValue;")
 
-            On Error Resume Next
             objCmd.CommandText = strSQLCommand.ToString
             objRS = objCmd.ExecuteReader()
             If Err.Number = 0 Then
                 Response.Write("<TABLE ID=Recordset1 BORDER=1>" & vbCrLf)
                 Response.Write("<TR>" & vbCrLf)
-                Response.Write("<TH>" & strFieldName & "</TH>" & vbCrLf)
+                Response.Write("<TH>" & Server.HtmlEncode(strFieldName) & "</TH>" & vbCrLf)
                 Response.Write("</TR>" & vbCrLf)
                 While objRS.Read()
                     Response.Write("<TR><TD>")

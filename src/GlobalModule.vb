@@ -122,7 +122,7 @@ Module GlobalModule
          Response.Write("<TD CLASS=Menu STYLE='width:5;text-align:center'>|</TD>" & vbCrLf)
          Response.Write("<TD ID=LogoffMenu CLASS=Menu STYLE='width:40' " & _
          "onMouseOver=menuMouseOver(this) onMouseOut=menuMouseOut(this) onClick=selectMenu(9)><B>Logoff</B></TD>" & vbCrLf)
-         Response.Write("<TD CLASS=ApplicationName STYLE='text-align:right'><B>" & Session("User.Name") & "&nbsp; - &nbsp;" & Format(Now(), "dddd,  MMMM d, yyyy") & "</B></TD>" & vbCrLf)
+         Response.Write("<TD CLASS=ApplicationName STYLE='text-align:right'><B>" & HtmlEncode(Session("User.Name")) & "&nbsp; - &nbsp;" & Format(Now(), "dddd,  MMMM d, yyyy") & "</B></TD>" & vbCrLf)
          If Session("User.SecurityLevel") = "A" Then
             Response.Write("<TD CLASS=Menu STYLE='width:5;text-align:right'>|</TD>" & vbCrLf)
             Response.Write("<TD ID=AdminMenu CLASS=Menu STYLE='width:150' " & _
@@ -183,6 +183,36 @@ Module GlobalModule
 
    Private Function MakeSQLText(ByVal Value As String) As String
       Return Replace(Value, "'", "''")
+   End Function
+
+   ' A number as it stands; any other text as a quoted literal, so that it cannot change the SQL
+   Private Function MakeSQLNumber(ByVal Value As String) As String
+      If IsNumeric(Value) Then Return Value
+      Return "'" & MakeSQLText(Value) & "'"
+   End Function
+
+   ' A value for a quoted JavaScript string literal in a page
+   Public Function MakeJSText(ByVal Value As Object) As String
+      Return JavaScriptStringEncode(Convert.ToString(Value))
+   End Function
+
+   ' Adds a parameter holding Value to the command and returns its marker for the command's SQL:
+   ' "?" where the provider's markers are positional, else ParameterString numbered after the
+   ' parameters already added ("@p1", "@p2"...).
+   Public Function AddSQLParameter(ByRef MyCommand As IDbCommand, ByVal ParameterString As String, ByVal Value As Object) As String
+      Dim SQLParm As IDataParameter = MyCommand.CreateParameter()
+      If ParameterString <> "?" Then ParameterString = Left(ParameterString, Len(ParameterString) - 1) & (MyCommand.Parameters.Count + 1)
+      SQLParm.ParameterName = ParameterString
+      SQLParm.Direction = ParameterDirection.Input
+      SQLParm.Value = Value
+      MyCommand.Parameters.Add(SQLParm)
+      Return ParameterString
+   End Function
+
+   ' A table or view name, plain or quoted, with its owner or schema: "Sales", "dbo.[Sales 2003]"
+   Public Function IsTableViewName(ByVal Name As String) As Boolean
+      Dim Part As String = "(\w[\w$#@]*|\[[^\]]+\]|`[^`]+`|""[^""]+"")"
+      Return Name <> "" AndAlso System.Text.RegularExpressions.Regex.IsMatch(Name, "^" & Part & "(\." & Part & ")*$")
    End Function
 
 #End Region
@@ -466,10 +496,10 @@ Module GlobalModule
          SQLWord = CType(RDAReader("SQL"), String)
 
          If InStr([Operator], "Between") > 0 Then
-            FilterDescriptionString.Append(Conjunction & " <FONT COLOR=#000060><B>" & Description & "</B></FONT> <FONT COLOR=Teal><B>" & [Operator] & "</B></FONT> " & [ParamArray](0) & " and " & [ParamArray](1) & " ")
+            FilterDescriptionString.Append(Conjunction & " <FONT COLOR=#000060><B>" & Description & "</B></FONT> <FONT COLOR=Teal><B>" & [Operator] & "</B></FONT> " & HtmlEncode([ParamArray](0)) & " and " & HtmlEncode([ParamArray](1)) & " ")
             FilterDescriptionTextOnlyString.Append(Conjunction & " " & Description & " " & [Operator] & " " & [ParamArray](0) & " and " & [ParamArray](1) & " ")
          Else
-            FilterDescriptionString.Append(Conjunction & " <FONT COLOR=#000060><B>" & Description & "</B></FONT> <FONT COLOR=Teal><B>" & [Operator] & "</B></FONT> " & Params & " ")
+            FilterDescriptionString.Append(Conjunction & " <FONT COLOR=#000060><B>" & Description & "</B></FONT> <FONT COLOR=Teal><B>" & [Operator] & "</B></FONT> " & HtmlEncode(Params) & " ")
             FilterDescriptionTextOnlyString.Append(Conjunction & " " & Description & " " & [Operator] & " " & Params & " ")
 
          End If
@@ -489,7 +519,7 @@ Module GlobalModule
                   SQLParams = "'" & Replace(MakeSQLText(Params), ",", "','") & "'"
                End If
             Else
-               SQLParams = Params
+               SQLParams = Join(Array.ConvertAll([ParamArray], AddressOf MakeSQLNumber), ",")
             End If
             SQLParams = Replace(SQLWord, "[List]", SQLParams)
          ElseIf InStr(SQLWord, "[2]") > 0 Then
@@ -500,7 +530,7 @@ Module GlobalModule
                   SQLParams = Replace(SQLWord, "[1]", "'" & MakeSQLText([ParamArray](0)) & "'")
                End If
             Else
-               SQLParams = Replace(SQLWord, "[1]", [ParamArray](0))
+               SQLParams = Replace(SQLWord, "[1]", MakeSQLNumber([ParamArray](0)))
             End If
             If CType(DataType, String) = "A" Or CType(DataType, String) = "D" Then
                If CType(DataType, String) = "D" Then
@@ -509,7 +539,7 @@ Module GlobalModule
                   SQLParams = Replace(SQLParams, "[2]", "'" & MakeSQLText([ParamArray](1)) & "'")
                End If
             Else
-               SQLParams = Replace(SQLParams, "[2]", [ParamArray](1))
+               SQLParams = Replace(SQLParams, "[2]", MakeSQLNumber([ParamArray](1)))
             End If
          Else
             If CType(DataType, String) = "A" Or CType(DataType, String) = "D" Then
@@ -521,7 +551,7 @@ Module GlobalModule
                   SQLParams = Replace(SQLWord, "[1]", "'" & MakeSQLText([ParamArray](0)) & "'")
                End If
             Else
-               SQLParams = Replace(SQLWord, "[1]", [ParamArray](0))
+               SQLParams = Replace(SQLWord, "[1]", MakeSQLNumber([ParamArray](0)))
             End If
          End If
 
@@ -585,7 +615,9 @@ Module GlobalModule
 
    End Function
 
-   Public Function UpdateDateTimeField(ByRef MyCommand As IDbCommand, ByVal ParameterString As String, ByVal TableName As String, ByVal FieldName As String, ByVal WHEREClause As String, ByVal DateTimeValue As DateTime) As Boolean
+   ' Given a WHEREValue, the WHERE clause ends with the column it is compared with ("UserID="), and
+   ' the value goes in as a parameter.
+   Public Function UpdateDateTimeField(ByRef MyCommand As IDbCommand, ByVal ParameterString As String, ByVal TableName As String, ByVal FieldName As String, ByVal WHEREClause As String, ByVal DateTimeValue As DateTime, Optional ByVal WHEREValue As Object = Nothing) As Boolean
 
       Dim SQLParm As IDataParameter
 
@@ -598,6 +630,7 @@ Module GlobalModule
          SQLParm.Value = DateTimeValue
          MyCommand.Parameters.Clear()
          MyCommand.Parameters.Add(SQLParm)
+         If Not WHEREValue Is Nothing Then MyCommand.CommandText &= AddSQLParameter(MyCommand, ParameterString, WHEREValue)
          MyCommand.ExecuteNonQuery()
 
          Return True

@@ -49,6 +49,7 @@ Public Class Logon
         If BrowserOK = False Then
             Response.Clear()
             Server.Execute("InvalidBrowser.aspx")
+            Exit Sub
         End If
 
 
@@ -85,7 +86,7 @@ Public Class Logon
                     Session("User.Browser") = Request.ServerVariables("HTTP_USER_AGENT")
 
                     Rdr.Close()
-                    UpdateDateTimeField(Cmd, ConnectionString, "Users", "LastLogonDate", "UserID='" & Session("User.UserID") & "'", Now())
+                    UpdateDateTimeField(Cmd, ConnectionString, "Users", "LastLogonDate", "UserID=", Now(), Session("User.UserID"))
 
                     Conn.Close()
                     Rdr = Nothing
@@ -119,6 +120,7 @@ Public Class Logon
                 Session("Err.Number") = Err.Number
                 Session("Err.Erl") = Err.Erl
                 Session("Err.Description") = Err.Description
+                If Not Conn Is Nothing Then Conn.Close()
                 Response.Clear()
                 Server.Execute("DisplayError.aspx")
             End Try
@@ -250,7 +252,7 @@ Public Class Logon
                     Session("User.Browser") = Request.ServerVariables("HTTP_USER_AGENT")
 
                     Rdr.Close()
-                    UpdateDateTimeField(Cmd, ConnectionString, "Users", "LastLogonDate", "UserID='" & Session("User.UserID") & "'", Now())
+                    UpdateDateTimeField(Cmd, ConnectionString, "Users", "LastLogonDate", "UserID=", Now(), Session("User.UserID"))
 
                     Conn.Close()
                     Rdr = Nothing
@@ -312,6 +314,7 @@ Public Class Logon
             Session("Err.Number") = Err.Number
             Session("Err.Erl") = Err.Erl
             Session("Err.Description") = Err.Description
+            If Not Conn Is Nothing Then Conn.Close()
             Response.Clear()
             Server.Execute("DisplayError.aspx")
 

@@ -12,6 +12,8 @@ Public Class RefreshDataSourceColumns : Inherits Page
     Public Sub Main()
 
         Dim sbSQL As New StringBuilder()
+        Dim cnnDB1 As IDbConnection
+        Dim cnnDB2 As IDbConnection
 
         Try
 
@@ -41,7 +43,6 @@ Public Class RefreshDataSourceColumns : Inherits Page
 
             '  Open the Application database.
             '--------------------------------
-            Dim cnnDB1 As IDbConnection
             Dim cmdDB1 As IDbCommand
             Dim strDatabaseType As String
             GetDataObjects(ApplicationDataProviderName, cnnDB1, cmdDB1, strDatabaseType)
@@ -106,9 +107,11 @@ Public Class RefreshDataSourceColumns : Inherits Page
             drDB.Close()
             Dim intMaxColumnCounter As Integer = intNumColumns - 1  ' Maximum number of columns.
 
-            '  Delete existing DataSourceColumns rows.
-            '-----------------------------------------
+            '  Delete existing DataSourceColumns rows, in a transaction
+            '  that keeps them unless the new ones are all written.
+            '---------------------------------------------------------
             Dim blnExists As Boolean
+            cmdDB1.Transaction = cnnDB1.BeginTransaction()
             cmdDB1.CommandText = "DELETE FROM DataSourceColumns WHERE DataSourceID = '" & strDataSourceID & "'"
             cmdDB1.ExecuteNonQuery()
 
@@ -124,7 +127,6 @@ Public Class RefreshDataSourceColumns : Inherits Page
 
             '  Open the Data Source database.
             '--------------------------------
-            Dim cnnDB2 As IDbConnection
             Dim cmdDB2 As IDbCommand
             GetDataObjects(strDataProviderName, cnnDB2, cmdDB2, "?")
             cnnDB2.ConnectionString = strConnectionString
@@ -166,7 +168,7 @@ Public Class RefreshDataSourceColumns : Inherits Page
 
                 '  Write the column name.
                 '------------------------
-                sbSQL.Append("'" & drDB2.GetName(intRowCount) & "',")
+                sbSQL.Append("'" & Replace(drDB2.GetName(intRowCount), "'", "''") & "',")
 
                 '  Check if the column is found in the data source
                 '  columns table (for people keeping existing
@@ -184,7 +186,7 @@ Public Class RefreshDataSourceColumns : Inherits Page
                 If Not blnExists Then
                     '  This is a new column.  Write the description.
                     '-----------------------------------------------
-                    sbSQL.Append("'" & drDB2.GetName(intRowCount) & "',")
+                    sbSQL.Append("'" & Replace(drDB2.GetName(intRowCount), "'", "''") & "',")
 
                     '  Determine the data type.
                     '--------------------------
@@ -215,7 +217,7 @@ Public Class RefreshDataSourceColumns : Inherits Page
 
                     '  Write the heading.
                     '--------------------
-                    sbSQL.Append("'<BR>" & drDB2.GetName(intRowCount) & "',")
+                    sbSQL.Append("'<BR>" & Replace(drDB2.GetName(intRowCount), "'", "''") & "',")
 
                     '  Write the HasLookupList column.
                     '---------------------------------
@@ -287,6 +289,7 @@ Public Class RefreshDataSourceColumns : Inherits Page
             '  Update the LastRefreshedDate.
             '-------------------------------
             UpdateDateTimeField(cmdDB1, strDatabaseType, "DataSource", "LastRefreshedDate", "DataSourceID = '" & strDataSourceID & "'", Now())
+            cmdDB1.Transaction.Commit()
 
             '  Close the open database connections.
             '-------------------------------------
@@ -300,7 +303,7 @@ Public Class RefreshDataSourceColumns : Inherits Page
 
             '  Let the user know it was successful.
             '--------------------------------------
-            Response.Write("<BR><B>The Columns have been refreshed for the Data Source '" & strDataSourceName & "'.</B>" & vbNewLine)
+            Response.Write("<BR><B>The Columns have been refreshed for the Data Source '" & Server.HtmlEncode(strDataSourceName) & "'.</B>" & vbNewLine)
             Response.Write("<BR><BR><BR><INPUT TYPE=BUTTON CLASS=BUTTON VALUE='Return to View/Edit Data Sources' ONCLICK=JavaScript:document.location.href='ViewEditDataSources.aspx';>")
 
             Exit Sub
@@ -312,6 +315,9 @@ Public Class RefreshDataSourceColumns : Inherits Page
             Session("Err.Number") = Err.Number
             Session("Err.Erl") = Err.Erl
             Session("Err.Description") = Err.Description
+            '  Closing rolls back the deletion of the columns.
+            If Not cnnDB2 Is Nothing Then cnnDB2.Close()
+            If Not cnnDB1 Is Nothing Then cnnDB1.Close()
             Response.Clear()
             Server.Transfer("DisplayError.aspx")
             Exit Sub

@@ -24,15 +24,15 @@ Public Class RenameFilter : Inherits System.Web.UI.Page
         Dim strFilterName As String
         Dim strDataSourceID As String
         Dim strMessage As String
+        Dim cnnDB As IDbConnection
+        Dim cmdDB As IDbCommand
+        Dim strMarker As String
 
         Try
 
             '  Open the Application database.
             '--------------------------------
-            Dim cnnDB As IDbConnection
-            Dim cmdDB As IDbCommand
-
-            GetDataObjects(ApplicationDataProviderName, cnnDB, cmdDB, "?")
+            GetDataObjects(ApplicationDataProviderName, cnnDB, cmdDB, strMarker)
             cnnDB.ConnectionString = ApplicationConnectionString
             cnnDB.Open()
 
@@ -43,7 +43,7 @@ Public Class RenameFilter : Inherits System.Web.UI.Page
             '-----------------------------------------
             sbSQL.Remove(0, sbSQL.Length)
             sbSQL.Append("SELECT FilterID,FilterName,DataSourceID FROM Filter " & _
-                "WHERE UserID='" & Session("User.UserID") & "' " & _
+                "WHERE UserID=" & AddSQLParameter(cmdDB, strMarker, Session("User.UserID")) & " " & _
                 "AND FilterID='" & Replace(Trim(Request.Form("FilterID")), "'", "''") & "'")
             cmdDB.CommandText = sbSQL.ToString
             drDB = cmdDB.ExecuteReader()
@@ -56,6 +56,7 @@ Public Class RenameFilter : Inherits System.Web.UI.Page
             Else
                 blnFilterFound = False
             End If
+            cmdDB.Parameters.Clear()
 
             '  Update the name of the Filter.
             '--------------------------------
@@ -89,6 +90,7 @@ Public Class RenameFilter : Inherits System.Web.UI.Page
 
         Catch
             strMessage = "An error occurred when renaming the Filter.  Please try again."
+            If Not cnnDB Is Nothing Then cnnDB.Close()
 
         End Try
 

@@ -24,15 +24,15 @@ Public Class RenameReport : Inherits System.Web.UI.Page
         Dim strReportName As String
         Dim strDataSourceID As String
         Dim strMessage As String
+        Dim cnnDB As IDbConnection
+        Dim cmdDB As IDbCommand
+        Dim strMarker As String
 
         Try
 
             '  Open the Application database.
             '--------------------------------
-            Dim cnnDB As IDbConnection
-            Dim cmdDB As IDbCommand
-
-            GetDataObjects(ApplicationDataProviderName, cnnDB, cmdDB, "?")
+            GetDataObjects(ApplicationDataProviderName, cnnDB, cmdDB, strMarker)
             cnnDB.ConnectionString = ApplicationConnectionString
             cnnDB.Open()
 
@@ -43,7 +43,8 @@ Public Class RenameReport : Inherits System.Web.UI.Page
             '-----------------------------------------
             sbSQL.Remove(0, sbSQL.Length)
             sbSQL.Append("SELECT ReportID,ReportName,DataSourceID FROM Report " & _
-                "WHERE ReportID='" & Replace(Trim(Request.Form("ReportID")), "'", "''") & "'")
+                "WHERE UserID=" & AddSQLParameter(cmdDB, strMarker, Session("User.UserID")) & " " & _
+                "AND ReportID='" & Replace(Trim(Request.Form("ReportID")), "'", "''") & "'")
             cmdDB.CommandText = sbSQL.ToString
             drDB = cmdDB.ExecuteReader()
             If drDB.Read Then
@@ -55,6 +56,7 @@ Public Class RenameReport : Inherits System.Web.UI.Page
             Else
                 blnReportFound = False
             End If
+            cmdDB.Parameters.Clear()
 
             '  Update the name of the Report.
             '--------------------------------
@@ -88,6 +90,7 @@ Public Class RenameReport : Inherits System.Web.UI.Page
 
         Catch
             strMessage = "An error occurred when renaming the Report.  Please try again."
+            If Not cnnDB Is Nothing Then cnnDB.Close()
 
         End Try
 

@@ -35,7 +35,7 @@ function initDesigner() {
   }
   form.DrillDownList.value = drillDownToID;
   if (form.DrillDownList.selectedIndex < 0) form.DrillDownList.selectedIndex = 0;
-  document.getElementById('ReportNameSPAN').innerHTML = reportName;
+  document.getElementById('ReportNameSPAN').innerHTML = escapeHTML(reportName);
   drawTitles();
   drawColumns();
 }
@@ -52,10 +52,6 @@ function changeReport() {
 
 function reloadEditor(id) {
   document.location.href = 'ReportDesigner.aspx?DataSourceID=' + encodeURIComponent(dataSourceID) + '&ReportID=' + encodeURIComponent(id);
-}
-
-function escapeHTML(text) {
-  return String(text).replace(/&/g, '&amp;').replace(/</g, '&lt;').replace(/>/g, '&gt;');
 }
 
 function drawTitles() {

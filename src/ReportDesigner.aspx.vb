@@ -72,14 +72,18 @@ Public Class ReportDesigner
 			Response.Write("function initDataSourceList()" & vbCrLf)
 			Response.Write("{" & vbCrLf)
 			i = 0
+			Dim dataSourceFound As Boolean = False
 			While dr.Read()
 				If selectedDataSourceID = "" And i = 0 Then
 					selectedDataSourceID = dr("DataSourceID")
 				End If
+				If selectedDataSourceID = dr("DataSourceID") Then dataSourceFound = True
 				Response.Write("dataSourceIDList[" & CStr(i) & "] = '" & JsEncode(dr("DataSourceID")) & "';" & vbCrLf)
 				Response.Write("dataSourceNameList[" & CStr(i) & "] = '" & JsEncode(dr("DataSourceName")) & "';" & vbCrLf)
 				i = i + 1
 			End While
+			'-- a data source that the user may not see shows no columns
+			If Not dataSourceFound Then selectedDataSourceID = ""
 			Response.Write("dataSourceID = '" & JsEncode(selectedDataSourceID) & "';" & vbCrLf)
 			Response.Write("}" & vbCrLf)
 			dr.Close()
@@ -252,7 +256,7 @@ Public Class ReportDesigner
 				Response.Write("reportTitle = 'Report Title';" & vbCrLf)
 				Response.Write("reportSubTitle = 'Report SubTitle';" & vbCrLf & vbCrLf)
 				Response.Write("drillDownToID = 'NA';" & vbCrLf)
-				Response.Write("reportFields[0] = fieldList[0];" & vbCrLf)
+				Response.Write("reportFields[0] = fieldNames[0];" & vbCrLf)
 				Response.Write("reportFieldsIndex[0] = 0;" & vbCrLf)
 				Response.Write("reportFieldsOrderBy[0] = 'N';" & vbCrLf)
 				Response.Write("reportFieldsGroupBy[0] = false;" & vbCrLf)
@@ -271,6 +275,7 @@ Public Class ReportDesigner
 			Session("Err.Number") = Err.Number
 			Session("Err.Erl") = Err.Erl
 			Session("Err.Description") = Err.Description
+			If Not conn Is Nothing Then conn.Close()
 			Response.Clear()
 			Server.Execute("DisplayError.aspx")
 		End Try

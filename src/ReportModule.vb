@@ -292,7 +292,7 @@ Module ReportModule
           For ddParamNum = 0 To Report.DrillDown.DrillDownParamsCount - 1
             Response.Write("ddFieldNames[" & ddParamNum & "] = " & Chr(34) & Report.DrillDown.DrillDownParams(ddParamNum).FieldName & Chr(34) & ";" & vbCrLf)
             Response.Write("ddOperators[" & ddParamNum & "] = " & Chr(34) & Report.DrillDown.DrillDownParams(ddParamNum).Operator & Chr(34) & ";" & vbCrLf)
-            Response.Write("ddValues[" & ddParamNum & "] = " & Chr(34) & Report.DrillDown.DrillDownParams(ddParamNum).Values & Chr(34) & ";" & vbCrLf)
+            Response.Write("ddValues[" & ddParamNum & "] = " & Chr(34) & MakeJSText(Report.DrillDown.DrillDownParams(ddParamNum).Values) & Chr(34) & ";" & vbCrLf)
           Next
 
 
@@ -322,7 +322,7 @@ Module ReportModule
           Response.Write("        {" & vbCrLf)
           Response.Write("          sHTML += " & Chr(34) & "<INPUT TYPE=HIDDEN NAME=ddFieldNames" & Chr(34) & " + ddParamNum + " & Chr(34) & " VALUE='" & Chr(34) & " + ddFieldNames[ddParamNum] + " & Chr(34) & "'>" & Chr(34) & ";" & vbCrLf)
           Response.Write("          sHTML += " & Chr(34) & "<INPUT TYPE=HIDDEN NAME=ddOperators" & Chr(34) & " + ddParamNum + " & Chr(34) & " VALUE='" & Chr(34) & " + ddOperators[ddParamNum] + " & Chr(34) & "'>" & Chr(34) & ";" & vbCrLf)
-          Response.Write("          sHTML += " & Chr(34) & "<INPUT TYPE=HIDDEN NAME=ddValues" & Chr(34) & " + ddParamNum + " & Chr(34) & " VALUE='" & Chr(34) & " + ddValues[ddParamNum] + " & Chr(34) & "'>" & Chr(34) & ";" & vbCrLf)
+          Response.Write("          sHTML += " & Chr(34) & "<INPUT TYPE=HIDDEN NAME=ddValues" & Chr(34) & " + ddParamNum + " & Chr(34) & " VALUE='" & Chr(34) & " + escapeAttribute(ddValues[ddParamNum]) + " & Chr(34) & "'>" & Chr(34) & ";" & vbCrLf)
           Response.Write("        }" & vbCrLf)
 
           '       All these array params get written out as newly numbered entries 
@@ -343,7 +343,7 @@ Module ReportModule
           Response.Write("         ddValues[ddParamNum] =  oReportTable.rows[rowNum].cells[groupNum].firstChild.firstChild.nodeValue;" & vbCrLf)
           Response.Write("   sHTML += " & Chr(34) & "<INPUT TYPE=HIDDEN NAME=ddFieldNames" & Chr(34) & " + ddParamNum + " & Chr(34) & " VALUE='" & Chr(34) & " + ddFieldNames[ddParamNum] + " & Chr(34) & "'>" & Chr(34) & ";" & vbCrLf)
           Response.Write("   sHTML += " & Chr(34) & "<INPUT TYPE=HIDDEN NAME=ddOperators" & Chr(34) & " + ddParamNum + " & Chr(34) & " VALUE='" & Chr(34) & " + ddOperators[ddParamNum] + " & Chr(34) & "'>" & Chr(34) & ";" & vbCrLf)
-          Response.Write("   sHTML += " & Chr(34) & "<INPUT TYPE=HIDDEN NAME=ddValues" & Chr(34) & " + ddParamNum + " & Chr(34) & " VALUE='" & Chr(34) & " + ddValues[ddParamNum] + " & Chr(34) & "'>" & Chr(34) & ";" & vbCrLf)
+          Response.Write("   sHTML += " & Chr(34) & "<INPUT TYPE=HIDDEN NAME=ddValues" & Chr(34) & " + ddParamNum + " & Chr(34) & " VALUE='" & Chr(34) & " + escapeAttribute(ddValues[ddParamNum]) + " & Chr(34) & "'>" & Chr(34) & ";" & vbCrLf)
           Response.Write("}" & vbCrLf)
 
           Response.Write("ddParamNum++" & vbCrLf)
@@ -401,7 +401,7 @@ Module ReportModule
 
 
         For FilterNum = 0 To UBound(Report.Filter)
-          Response.Write("'" & Report.Filter(FilterNum).FilterName & "'")
+          Response.Write("'" & System.Web.HttpUtility.HtmlEncode(Report.Filter(FilterNum).FilterName) & "'")
 
           If FilterNum < UBound(Report.Filter) Then
             Response.Write(" and ")
@@ -526,7 +526,7 @@ Module ReportModule
 
 
           For FilterNum = 0 To UBound(Report.Filter)
-            Report.tw.Write("'" & Report.Filter(FilterNum).FilterName & "'")
+            Report.tw.Write("'" & System.Web.HttpUtility.HtmlEncode(Report.Filter(FilterNum).FilterName) & "'")
             If FilterNum < UBound(Report.Filter) Then
               Report.tw.Write(", ")
             End If
@@ -567,7 +567,7 @@ Module ReportModule
           Report.tw.Write("<TR>" & vbCrLf)
           Report.tw.Write("<TD COLSPAN=2" & Report.ReportStyles.ReportFilterStyle & "><BR><B>Filter(s) Applied:</B> &nbsp;")
           For FilterNum = 0 To UBound(Report.Filter)
-            Report.tw.Write("'" & Report.Filter(FilterNum).FilterName & "'")
+            Report.tw.Write("'" & System.Web.HttpUtility.HtmlEncode(Report.Filter(FilterNum).FilterName) & "'")
             If FilterNum < UBound(Report.Filter) Then
               Report.tw.Write(", ")
             End If
@@ -1787,6 +1787,9 @@ Module ReportModule
       DrillDown.DrillDownWHEREClause.Append(DrillDown.DrillDownParams(I).Operator & " ")
       If DrillDown.DrillDownParams(I).DataType = "D" Then
         DrillDown.DrillDownWHEREClause.Append("@@@")
+      ElseIf DrillDown.DrillDownParams(I).Operator = "IN" Then
+        'A list of quoted values: 'MEM','NYC'
+        DrillDown.DrillDownWHEREClause.Append("('" & Replace(Replace(DrillDown.DrillDownParams(I).Values, "'", ""), ",", "','") & "') ")
       Else
         DrillDown.DrillDownWHEREClause.Append("'" & Replace(DrillDown.DrillDownParams(I).Values, "'", "''") & "' ")
       End If
@@ -1811,11 +1814,11 @@ Module ReportModule
             DrillDownFilterDescription.Append("Was Not Specified")
           Else
             DrillDownFilterDescription.Append("<FONT COLOR=Teal><B>Equals</B></FONT> ")
-            DrillDownFilterDescription.Append(DrillDown.DrillDownParams(I).Values)
+            DrillDownFilterDescription.Append(System.Web.HttpUtility.HtmlEncode(DrillDown.DrillDownParams(I).Values))
           End If
         Case "IN"
           DrillDownFilterDescription.Append("<FONT COLOR=Teal><B>Is One Of</B></FONT> ")
-          DrillDownFilterDescription.Append(Replace(DrillDown.DrillDownParams(I).Values, "'", ""))
+          DrillDownFilterDescription.Append(System.Web.HttpUtility.HtmlEncode(Replace(DrillDown.DrillDownParams(I).Values, "'", "")))
       End Select
 
       If I < DrillDown.DrillDownParamsCount - 1 Then

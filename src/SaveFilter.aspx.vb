@@ -78,6 +78,9 @@ Public Class SaveFilter
                 'Tell the command object which connection to use
                 cmdCommand.Connection = cnnDatabase
 
+                'The old filter is replaced in one transaction, so a failed save keeps it
+                cmdCommand.Transaction = cnnDatabase.BeginTransaction()
+
                 If strFilterType <> "B" Then
                     'Handle case where the filter is not a Basic filter
 
@@ -138,6 +141,16 @@ Public Class SaveFilter
                     'Handles case when saving a Basic filter
                     strFilterID = Request.Form("FilterID")
 
+                    'Only an administrator saves a Basic filter, and only a Basic filter
+                    cmdCommand.CommandText = "SELECT FilterID FROM Filter WHERE FilterID=" & _
+                        AddSQLParameter(cmdCommand, strProviderName, strFilterID) & " AND FilterType='B'"
+                    rstFilter = cmdCommand.ExecuteReader()
+                    If Not rstFilter.Read() Or Session("User.SecurityLevel") <> "A" Then
+                        Throw New UnauthorizedAccessException("The Basic filter can't be saved.")
+                    End If
+                    rstFilter.Close()
+                    cmdCommand.Parameters.Clear()
+
                     'Need to update the Filter table because the "Where clause" section
                     'has changes
                     'First delete the matched records in FilterDetail table
@@ -170,6 +183,7 @@ Public Class SaveFilter
                 Next
 
                 'Clean up memory resources
+                cmdCommand.Transaction.Commit()
                 cnnDatabase.Close()
                 rstFilter = Nothing
                 cmdCommand.Dispose()
@@ -221,6 +235,9 @@ Public Class SaveFilter
 
         Catch e As Exception
             strFinalMessage = "An error occurred when saving the Filter.  Please try again."
+            'Closing rolls back what was not committed; the editor keeps the filter it has
+            If Not cnnDatabase Is Nothing Then cnnDatabase.Close()
+            bNewRecord = False
         End Try
 
         'Write output to browser

@@ -45,6 +45,9 @@ Public Class SaveReport
             'Tell the command object which connection to use
             cmdDatabase.Connection = cnnDatabase
 
+            'The old report is replaced in one transaction, so a failed save keeps it
+            cmdDatabase.Transaction = cnnDatabase.BeginTransaction()
+
             'Get the DataSource that we are working with
             strDataSourceID = Request.Form("DataSourceID")
             'Get the report type
@@ -129,6 +132,7 @@ Public Class SaveReport
             Next
 
             'Clean up memory resources
+            cmdDatabase.Transaction.Commit()
             cnnDatabase.Close()
             rstReportDef = Nothing
             cmdDatabase.Dispose()
@@ -149,6 +153,9 @@ Public Class SaveReport
         Catch e As Exception
             'Error occurred
             strFinalMessage = "An error occurred when saving the Report.  Please try again."
+            'Closing rolls back what was not committed; the designer keeps the report it has
+            If Not cnnDatabase Is Nothing Then cnnDatabase.Close()
+            bNewRecord = False
         End Try
 
         'Set Session variables for the Report page

@@ -83,10 +83,11 @@ Public Class SelectReport
         'Set the first variable to be the default DataSourceID if the query string value is not passed in
         If iNumDataSources = 1 And sDataSourceID = "" Then
           sDataSourceID = rdrApp("DataSourceID")          'Note we need to do this in order to set the appropriate variables
+          sIsOnline = rdrApp("IsOnline")
           Response.Write(" SELECTED")
         End If
 
-        Response.Write(">" & rdrApp("DataSourceName"))
+        Response.Write(">" & Server.HtmlEncode(rdrApp("DataSourceName")))
 
         If rdrApp("IsOnline") = "N" Then
           Response.Write("  &nbsp;(Not Available)")
@@ -142,7 +143,7 @@ Public Class SelectReport
             Response.Write(" SELECTED")
           End If
         End If
-        Response.Write(">" & rdrApp("ReportName"))
+        Response.Write(">" & Server.HtmlEncode(rdrApp("ReportName")))
         Response.Write("</OPTION>" & vbNewLine)
       End While
 
@@ -197,7 +198,7 @@ Public Class SelectReport
           Response.Write(" SELECTED")
         End If
 
-        Response.Write(">" & rdrApp("FilterName"))
+        Response.Write(">" & Server.HtmlEncode(rdrApp("FilterName")))
         Response.Write("</OPTION>" & vbNewLine)
       End While
 
@@ -311,6 +312,7 @@ Public Class SelectReport
       Session("Err.Number") = Err.Number
       Session("Err.Erl") = Err.Erl
       Session("Err.Description") = Err.Description
+      If Not conApp Is Nothing Then conApp.Close()
       Response.Clear()
       Server.Execute("DisplayError.aspx")
     End Try

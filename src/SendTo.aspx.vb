@@ -81,9 +81,9 @@ Public Class SendTo
         Dim i As Integer = 1
 
         Do
-          Response.Write("<OPTION VALUE=" & rdrReports.Item("UserID"))
+          Response.Write("<OPTION VALUE='" & Replace(Server.HtmlEncode(rdrReports.Item("UserID")), "'", "&#39;") & "'")
           If (i = 1) Then Response.Write(" SELECTED")
-          Response.Write(">" & rdrReports.Item("Name") & " (" & rdrReports.Item("UserID") & ")")
+          Response.Write(">" & Server.HtmlEncode(rdrReports.Item("Name")) & " (" & Server.HtmlEncode(rdrReports.Item("UserID")) & ")")
           Response.Write("</OPTION>")
           i += 1
         Loop While rdrReports.Read()
@@ -117,6 +117,7 @@ Public Class SendTo
       Session("Err.Number") = Err.Number
       Session("Err.Erl") = Err.Erl
       Session("Err.Description") = Err.Description
+      If Not conReports Is Nothing Then conReports.Close()
       Response.Clear()
       Server.Execute("DisplayError.aspx")
     End Try

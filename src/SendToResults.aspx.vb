@@ -124,6 +124,8 @@ Public Class SendToResults
 				objSendToCmd.Parameters.Clear()
 				objSendToCmd.CommandText = "SELECT DataSourceID FROM UserDataSource WHERE UserID = " & AddParameter(objSendToCmd, sSQLConnectionString, 1, sSendToUserID)
 				objSendToReader = objSendToCmd.ExecuteReader()
+				' ",id1,id2,": not empty even when the user may use no data source
+				sAccessibleDataSources = ","
 				Do While objSendToReader.Read
 					sAccessibleDataSources = sAccessibleDataSources & objSendToReader("DataSourceID") & ","
 				Loop
@@ -134,7 +136,7 @@ Public Class SendToResults
 			If sAccessibleDataSources = "" Then
 				bAccessAllDataSources = True
 			Else
-				If InStr(sAccessibleDataSources, sDataSourceID) > 0 Then
+				If InStr(sAccessibleDataSources, "," & sDataSourceID & ",") > 0 Then
 					bAccessAllDataSources = True
 				End If
 			End If
@@ -163,9 +165,9 @@ Public Class SendToResults
 				objSendToReader = objSendToCmd.ExecuteReader()
 				If objSendToReader.Read() Then
 					If sSendToType = "R" Then
-						Response.Write("<BR><BR><FONT SIZE=2>The user <B>" & sSendToUserID & "</B> already has a Report named <B>'" & sName & "'</B>.<BR><BR>Please try a different name.</FONT>")
+						Response.Write("<BR><BR><FONT SIZE=2>The user <B>" & Server.HtmlEncode(sSendToUserID) & "</B> already has a Report named <B>'" & Server.HtmlEncode(sName) & "'</B>.<BR><BR>Please try a different name.</FONT>")
 					Else
-						Response.Write("<BR><BR><FONT SIZE=2>The user <B>" & sSendToUserID & "</B> already has a Filter named <B>'" & sName & "'</B>.<BR><BR>Please try a different name.</FONT>")
+						Response.Write("<BR><BR><FONT SIZE=2>The user <B>" & Server.HtmlEncode(sSendToUserID) & "</B> already has a Filter named <B>'" & Server.HtmlEncode(sName) & "'</B>.<BR><BR>Please try a different name.</FONT>")
 					End If
 					objSendToReader.Close()
 					objSendToReader = Nothing
@@ -333,15 +335,15 @@ Public Class SendToResults
 				objSendToCmd2.Dispose()
 
 				If sSendToType = "R" Then
-					Response.Write("<BR><BR><FONT SIZE=2>The Report <B>'" & sOriginalName & "'</B> has been sent to user <B>" & sSendToUserID & "</B> with the name <B>'" & sName & "'</B>.</FONT>" & vbCrLf)
+					Response.Write("<BR><BR><FONT SIZE=2>The Report <B>'" & Server.HtmlEncode(sOriginalName) & "'</B> has been sent to user <B>" & Server.HtmlEncode(sSendToUserID) & "</B> with the name <B>'" & Server.HtmlEncode(sName) & "'</B>.</FONT>" & vbCrLf)
 				Else
-					Response.Write("<BR><BR><FONT SIZE=2>The Filter <B>'" & sOriginalName & "'</B> has been sent to user <B>" & sSendToUserID & "</B> with the name <B>'" & sName & "'</B>.</FONT>" & vbCrLf)
+					Response.Write("<BR><BR><FONT SIZE=2>The Filter <B>'" & Server.HtmlEncode(sOriginalName) & "'</B> has been sent to user <B>" & Server.HtmlEncode(sSendToUserID) & "</B> with the name <B>'" & Server.HtmlEncode(sName) & "'</B>.</FONT>" & vbCrLf)
 				End If
 			Else
 				If sSendToType = "R" Then
-					Response.Write("<BR><BR><FONT SIZE=2>The user <B>" & sSendToUserID & "</B> is not authorized to access the Data Source <B>" & sDataSourceName & "</B>.<BR><BR>The Report was not sent.</FONT>")
+					Response.Write("<BR><BR><FONT SIZE=2>The user <B>" & Server.HtmlEncode(sSendToUserID) & "</B> is not authorized to access the Data Source <B>" & Server.HtmlEncode(sDataSourceName) & "</B>.<BR><BR>The Report was not sent.</FONT>")
 				Else
-					Response.Write("<BR><BR><FONT SIZE=2>The user <B>" & sSendToUserID & "</B> is not authorized to access the Data Source <B>" & sDataSourceName & "</B>.<BR><BR>The Filter was not sent.</FONT>")
+					Response.Write("<BR><BR><FONT SIZE=2>The user <B>" & Server.HtmlEncode(sSendToUserID) & "</B> is not authorized to access the Data Source <B>" & Server.HtmlEncode(sDataSourceName) & "</B>.<BR><BR>The Filter was not sent.</FONT>")
 				End If
 				objSendToConn.Close()
 				objSendToConn.Dispose()

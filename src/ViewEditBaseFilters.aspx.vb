@@ -69,7 +69,7 @@ Public Class ViewEditBaseFilters
 				End If
 				objReader = objDBCmd.ExecuteReader()
 
-				Response.Write("<B>Selected User: &nbsp;" & sName & " (" & sUserID & ")</B>")
+				Response.Write("<B>Selected User: &nbsp;" & Server.HtmlEncode(sName) & " (" & Server.HtmlEncode(sUserID) & ")</B>")
 
 				Response.Write("<BR><BR>")
 
@@ -92,12 +92,12 @@ Public Class ViewEditBaseFilters
 					If iCnt = 1 Then
 						Response.Write(" SELECTED")
 					End If
-					Response.Write(">" & objReader("DataSourceName"))
+					Response.Write(">" & Server.HtmlEncode(objReader("DataSourceName")))
 					Response.Write("</OPTION>")
 					iCnt = iCnt + 1
 				Loop
 				Response.Write("</SELECT></TD><TD>&nbsp;</TD><TD STYLE='vertical-align:top;width:300' ID='FilterDescriptionTD'></TR>" & vbCrLf)
-				Response.Write("<TR><TD><INPUT TYPE=HIDDEN NAME=UserID VALUE='" & sUserID & "'></TD></TR>" & vbCrLf)
+				Response.Write("<TR><TD><INPUT TYPE=HIDDEN NAME=UserID VALUE='" & Replace(Server.HtmlEncode(sUserID), "'", "&#39;") & "'></TD></TR>" & vbCrLf)
 				Response.Write("<TR><TD>&nbsp;</TD></TR>" & vbCrLf)
 				Response.Write("<TR><TD ALIGN=CENTER><INPUT TYPE=BUTTON CLASS=Button VALUE='Edit Base Filter' onClick=JavaScript:editBaseFilter()></TD></TR>" & vbCrLf)
 				Response.Write("</TABLE>" & vbCrLf)
@@ -108,7 +108,7 @@ Public Class ViewEditBaseFilters
 				Response.Write("var filterDescription = new Array();" & vbCrLf)
 				If Not sFilterDescription Is Nothing Then
 					For iCnt = 0 To UBound(sFilterDescription)
-						Response.Write("filterDescription[" & iCnt & "] = '" & sFilterDescription(iCnt) & "';" & vbCrLf)
+						Response.Write("filterDescription[" & iCnt & "] = '" & MakeJSText(sFilterDescription(iCnt)) & "';" & vbCrLf)
 					Next
 				End If
 

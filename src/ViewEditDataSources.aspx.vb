@@ -112,9 +112,11 @@ Public Class ViewEditDataSources
                     objDataReader.Close()
                     objConnection.Close()
                 Catch
-                    If objDataReader.IsClosed = False Then objDataReader.Close()
+                    If Not objDataReader Is Nothing AndAlso objDataReader.IsClosed = False Then objDataReader.Close()
                     objDataReader = Nothing
                     objConnection.Close()
+                    ' the error page tells of the error, in place of a partial list
+                    Throw
                 End Try
 
                 ' The connection is closed above. L0 still runs the common cleanup, including
@@ -132,7 +134,12 @@ Public Class ViewEditDataSources
             'Get this data source's details from the DB and display in the form
             objCommand.CommandText = "SELECT * FROM DataSource WHERE DataSourceID = '" & Replace(strDataSourceID, "'", "''") & "'"
             objDataReader = objCommand.ExecuteReader
-            objDataReader.Read()
+            If Not objDataReader.Read() Then
+                ' e.g. deleted by another administrator meanwhile
+                Response.Write("</TABLE></FORM><BR><B>Data Source ID '" & Server.HtmlEncode(strDataSourceID) & "' does not exist.</B>")
+                objDataReader.Close()
+                GoTo L0
+            End If
             strDataSourceName = objDataReader("DataSourceName")
             strDataProviderID = objDataReader("DataProviderID")
             strTableViewName = objDataReader("TableViewName")
@@ -218,7 +225,7 @@ Public Class ViewEditDataSources
                     ' With three characters allowed, the display width entered here is at most
                     ' 999.
                     Response.Write("<TD><INPUT TYPE=TEXT MAXLENGTH=3 STYLE='width:30' NAME=dscWidth" & intCount & " VALUE='" & Server.HtmlEncode(objDataReader("Width") & "") & "'></TD>")
-                    Response.Write("<TD><INPUT TYPE=TEXT MAXLENGTH=50 STYLE='width:145' NAME=dscHeading" & intCount & " VALUE='" & Server.HtmlEncode(objDataReader("Heading")) & "'></TD>")
+                    Response.Write("<TD><INPUT TYPE=TEXT MAXLENGTH=50 STYLE='width:145' NAME=dscHeading" & intCount & " VALUE='" & Server.HtmlEncode(objDataReader("Heading") & "") & "'></TD>")
                     Response.Write("<TD><SELECT NAME=dscHasLookupList" & intCount & ">")
                     Response.Write("<OPTION VALUE='Y'")
                     If objDataReader("HasLookupList") = "Y" Then Response.Write(" SELECTED")
@@ -246,8 +253,8 @@ Public Class ViewEditDataSources
             Response.Write("<TR><TD COLSPAN=10>&nbsp;</TD></TR>")
             Response.Write("</TABLE></FORM>")
 
-' Both branches end here. The list branch jumps here after its own Close, so Close may run twice
-' on the same connection.
+' Both branches end here, as does an edit of a data source that no longer exists. The list
+' branch jumps here after its own Close, so Close may run twice on the same connection.
 L0:
             objConnection.Close()
             objConnection.Dispose()
@@ -261,6 +268,7 @@ L0:
             Session("Err.Number") = Err.Number
             Session("Err.Erl") = Err.Erl
             Session("Err.Description") = Err.Description
+            If Not objConnection Is Nothing Then objConnection.Close()
             ' Clearing drops any half-written HTML, so the error page is not appended to a partial
             ' form.
             Response.Clear()

@@ -8,10 +8,10 @@ Public Class ViewEditDataSourcesResults
     End Function
 
     Public Sub Main()
+        Dim oAppDBCmd As IDbCommand
+        Dim oAppDBConn As IDbConnection
         Try
 
-            Dim oAppDBCmd As IDbCommand
-            Dim oAppDBConn As IDbConnection
             Dim sSQL As String
             Dim iRow As Integer
             Dim iColCount As Integer
@@ -42,6 +42,12 @@ Public Class ViewEditDataSourcesResults
             Response.Write("</TR>" & vbCrLf)
             Response.Write("</TABLE>" & vbCrLf)
             Response.Write("<BR>" & vbCrLf)
+
+            ' The table/view name goes into the data source's SQL, so it must be a name.
+            If Request.Form("SubmitType") = "Main" And Not IsTableViewName(Request.Form("TableViewName")) Then
+                Response.Write("<BR><B>The Table/View Name " & Server.HtmlEncode(Request.Form("TableViewName")) & " is not a valid name. &nbsp;The Data Source was not updated.</B>")
+                Exit Sub
+            End If
 
             GetDataObjects(ApplicationDataProviderName, oAppDBConn, oAppDBCmd, "?")
             oAppDBConn.ConnectionString = ApplicationConnectionString
@@ -146,6 +152,7 @@ Public Class ViewEditDataSourcesResults
             Session("Err.Number") = Err.Number
             Session("Err.Erl") = Err.Erl
             Session("Err.Description") = Err.Description
+            If Not oAppDBConn Is Nothing Then oAppDBConn.Close()
             Response.Clear()
             Server.Execute("DisplayError.aspx")
             Exit Sub

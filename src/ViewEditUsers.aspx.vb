@@ -46,9 +46,9 @@ Public Class ViewEditUsers
 					Response.Write("<TR><TD><SELECT NAME=UserID SIZE=20 STYLE='width:500px'>" & vbCrLf)
 					i = 1
 					While DR.Read()
-						Response.Write("<OPTION VALUE=" & DR.Item("UserID"))
+						Response.Write("<OPTION VALUE='" & Replace(Server.HtmlEncode(DR.Item("UserID")), "'", "&#39;") & "'")
 						If i=1 Then Response.Write(" SELECTED")
-						Response.Write(">" & DR.Item("Name") & " (" & DR.Item("UserID") & ")")
+						Response.Write(">" & Server.HtmlEncode(DR.Item("Name")) & " (" & Server.HtmlEncode(DR.Item("UserID")) & ")")
 						Response.Write("</OPTION>")
 						i = i + 1
 					End while
@@ -66,9 +66,9 @@ Public Class ViewEditUsers
 					DBCommand.CommandText = "SELECT * FROM Users WHERE UserID = '" & QuoteSql(User_ID) & "'"
 					DR = DBCommand.ExecuteReader
 					DR.Read()
-					Response.Write("<TR><TD STYLE='width:150'>&nbsp;<B>User ID:</B></TD><TD STYLE='width:400'><B>" & DR.Item("UserID") & "</B></TD><TD STYLE='width:100'>&nbsp;</TD></TR>")
+					Response.Write("<TR><TD STYLE='width:150'>&nbsp;<B>User ID:</B></TD><TD STYLE='width:400'><B>" & Server.HtmlEncode(DR.Item("UserID")) & "</B></TD><TD STYLE='width:100'>&nbsp;</TD></TR>")
 					Response.Write("<TR><TD COLSPAN=3>&nbsp;</TD></TR>")
-					Response.Write("<TR><TD>&nbsp;<B>Name:</B></TD><TD><INPUT NAME=NewName STYLE='width:250' MAXLENGTH=50 VALUE='" & DR.Item("Name") & "'></TD><TD>&nbsp;</TD></TR>")
+					Response.Write("<TR><TD>&nbsp;<B>Name:</B></TD><TD><INPUT NAME=NewName STYLE='width:250' MAXLENGTH=50 VALUE='" & Replace(Server.HtmlEncode(DR.Item("Name")), "'", "&#39;") & "'></TD><TD>&nbsp;</TD></TR>")
 					Response.Write("<TR><TD COLSPAN=3>&nbsp;</TD></TR>")
 					Dim userActive As String = CStr(DR.Item("Active"))
 					Dim userSecurityLevel As String = CStr(DR.Item("SecurityLevel"))
@@ -128,7 +128,7 @@ Public Class ViewEditUsers
 								End if
 							Next j
 						End if
-						Response.Write(">" & DR.Item("DataSourceName"))
+						Response.Write(">" & Server.HtmlEncode(DR.Item("DataSourceName")))
 						Response.Write("</OPTION>" & vbCrLf)
 					End While
 					DR.Close

@@ -96,6 +96,8 @@ Public Class ViewEditUsersResults
                        DBCommand.ExecuteNonQuery()
                        DataSources = Split(Request.Form("DataSourceList"), ",")
                        For i = 0 To UBound(DataSources)
+                           ' no data source chosen posts nothing, which splits into one empty name
+                           If DataSources(i) = "" Then Continue For
                            DBCommand.CommandText = "INSERT INTO UserDataSource (UserID,DataSourceID) VALUES ('" & QuoteSql(Request.Form("UserID")) & "','" & QuoteSql(DataSources(i)) & "')"
                            DBCommand.Parameters.Clear()
                            DBCommand.ExecuteNonQuery()

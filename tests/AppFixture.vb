@@ -38,6 +38,7 @@ Public Class AppFixture
 
     ' A user of the given security level whose password is "admin", like boss's.
     Public Sub AddUser(ByVal UserID As String, Optional ByVal SecurityLevel As String = "U", Optional ByVal AllDataSources As String = "Y")
+        UserID = UserID.Replace("'", "''")
         Sql("INSERT INTO Users SELECT '" & UserID & "','" & UserID & "',Password,'Y','" & AllDataSources & "','" & SecurityLevel & "',NULL,NOW() FROM Users WHERE UserID='boss'")
     End Sub
 
@@ -117,16 +118,17 @@ Public Class AppCollection
     Implements ICollectionFixture(Of AppFixture)
 End Class
 
-' A browser's session with the program: cookies, and a User-Agent that the Logon page admits.
+' A browser's session with the program: cookies, and by default a User-Agent that the Logon page admits.
 Public Class Browser
     Private ReadOnly Client As HttpClient
     Private ReadOnly Address As String
 
-    Public Sub New(ByVal Port As Integer, Optional ByVal Credentials As ICredentials = Nothing)
+    Public Sub New(ByVal Port As Integer, Optional ByVal Credentials As ICredentials = Nothing,
+                   Optional ByVal UserAgent As String = "Mozilla/4.0 (compatible; MSIE 6.0; Windows NT 5.1)")
         Address = "http://127.0.0.1:" & Port & "/"
         Client = New HttpClient(New HttpClientHandler With {.CookieContainer = New CookieContainer, .Credentials = Credentials})
         Client.Timeout = TimeSpan.FromMinutes(3)
-        Client.DefaultRequestHeaders.TryAddWithoutValidation("User-Agent", "Mozilla/4.0 (compatible; MSIE 6.0; Windows NT 5.1)")
+        Client.DefaultRequestHeaders.TryAddWithoutValidation("User-Agent", UserAgent)
     End Sub
 
     Public Function [Get](ByVal Page As String) As String

@@ -37,6 +37,11 @@ Public Class FilterTests
         Assert.Equal("2", AppFixture.Sql("SELECT COUNT(*) FROM FilterDetail d JOIN Filter f ON f.FilterID=d.FilterID WHERE FilterName='Big East' AND FilterNumber>0 AND Conjunction IN ('and','or')"))
         Assert.Contains("= 'Big East';", Boss.Get("FilterEditor.aspx?DataSourceID=" & WebUtility.UrlEncode(SourceID)))
         Assert.Contains(">Big East<", Boss.Get("SelectReport.aspx?DataSourceID=" & WebUtility.UrlEncode(SourceID)))
+
+        ' values stand as text: in the SQL, a number column's word is quoted; in the description, markup is encoded
+        SaveFilter(Boss, SourceID, "Words", "U", "NEW", "|Region|Equals|R&D|A", "and|Quantity|Equals|two|N")
+        Assert.Equal("Region = 'R&D' and Quantity = 'two'", AppFixture.Sql("SELECT WHEREClause FROM Filter WHERE FilterName='Words'"))
+        Assert.Contains("<B>Equals</B></FONT> R&amp;D and", AppFixture.Sql("SELECT FilterDescription FROM Filter WHERE FilterName='Words'"))
     End Sub
 
     <Fact>
@@ -62,7 +67,13 @@ Public Class FilterTests
         Dim FilterID As String = AppFixture.Sql("SELECT FilterID FROM Filter WHERE FilterName='Old Name'")
         Assert.Contains("'RenameFilter;" & FilterID & "',true)", Boss.Post("RenameFilter.aspx", "FilterID", FilterID, "NewFilterName", "New Name"))
         Assert.Equal("New Name", AppFixture.Sql("SELECT FilterName FROM Filter WHERE FilterID='" & FilterID & "'"))
-        Assert.Contains("'DeleteFilter;" & FilterID & "',true)", Boss.Post("DeleteFilter.aspx", "FilterID", FilterID))
+        ' a name with an apostrophe stays inside the pages' script strings
+        Boss.Post("RenameFilter.aspx", "FilterID", FilterID, "NewFilterName", "Bob's")
+        Assert.DoesNotContain("Bob's", Boss.Get("FilterEditor.aspx?DataSourceID=" & WebUtility.UrlEncode(SourceID) & "&FilterID=" & WebUtility.UrlEncode(FilterID)))
+        Dim Page As String = Boss.Post("DeleteFilter.aspx", "FilterID", FilterID)
+        Assert.Contains("'DeleteFilter;" & FilterID & "',true)", Page)
+        Assert.Contains("Bob&#39;s", Page)
+        Assert.DoesNotContain("Bob's", Page)
         Assert.Equal("0" & vbTab & "0", AppFixture.Sql("SELECT (SELECT COUNT(*) FROM Filter WHERE FilterID='" & FilterID & "'),(SELECT COUNT(*) FROM FilterDetail WHERE FilterID='" & FilterID & "')"))
     End Sub
 
@@ -84,6 +95,10 @@ Public Class FilterTests
         Assert.Contains("<TABLE ID=Recordset1 BORDER=1>" & vbCrLf & "<TR>" & vbCrLf & "<TH>Region</TH>" & vbCrLf & "</TR>" & vbCrLf &
             "<TR><TD>East</TD></TR>" & vbCrLf & "<TR><TD>West</TD></TR>" & vbCrLf & "</TABLE>", Page)
         Assert.Contains("<TD>Error</TD>" & vbCrLf & "<TD>NoFieldName</TD>", Boss.Get("GetLookupList.aspx?DataSourceID=" & WebUtility.UrlEncode(SourceID) & "&Callback=x()"))
+        ' the field name is shown as text, and the callback is only a call of a function of the editor
+        Page = Boss.Get("GetLookupList.aspx?DataSourceID=" & WebUtility.UrlEncode(SourceID) & "&FieldName=R%26D&Callback=window.close()")
+        Assert.Contains("<TH>R&amp;D</TH>", Page)
+        Assert.DoesNotContain("window.close()", Page)
     End Sub
 
     <Fact>
@@ -95,13 +110,25 @@ Public Class FilterTests
         Dim Boss As Browser = Browser.LogOn(App.Port, "boss", "admin")
         SaveFilter(Boss, SourceID, "Shared", "U", "NEW", "|Region|Equals|East|A")
         Dim FilterID As String = AppFixture.Sql("SELECT FilterID FROM Filter WHERE FilterName='Shared'")
-        Assert.Contains("NAME=SendToUserID", Boss.Post("SendTo.aspx", "SendToType", "F", "DataSourceID", SourceID, "SendToID", FilterID, "Name", "Shared"))
+        AppFixture.Sql("UPDATE Users SET Name='Fred & Sons' WHERE UserID='fred'")
+        Dim Page As String = Boss.Post("SendTo.aspx", "SendToType", "F", "DataSourceID", SourceID, "SendToID", FilterID, "Name", "Shared")
+        Assert.Contains("NAME=SendToUserID", Page)
+        Assert.Contains(">Fred &amp; Sons (fred)<", Page)
         Dim Send() As String = {"SendToType", "F", "DataSourceID", SourceID, "SendToID", FilterID, "OriginalName", "Shared", "Name", "For Fred", "SendToUserID", "fred"}
         Assert.Contains("has been sent to user <B>fred</B>", Boss.Post("SendToResults.aspx", Send))
         Assert.Equal("Region = 'East'" & vbTab & "1", AppFixture.Sql("SELECT WHEREClause,(SELECT COUNT(*) FROM FilterDetail d WHERE d.FilterID=f.FilterID) FROM Filter f WHERE UserID='fred' AND FilterName='For Fred'"))
         Assert.Contains("already has a Filter named <B>'For Fred'</B>", Boss.Post("SendToResults.aspx", Send))
         Send(11) = "gina"
         Assert.Contains("is not authorized to access the Data Source", Boss.Post("SendToResults.aspx", Send))
+        ' a user who may use listed data sources only, and has none
+        App.AddUser("kate", AllDataSources:="N")
+        Send(11) = "kate"
+        Assert.Contains("is not authorized to access the Data Source", Boss.Post("SendToResults.aspx", Send))
+
+        Send(9) = "Fred & Co"
+        Send(11) = "fred"
+        Assert.Contains("with the name <B>'Fred &amp; Co'</B>", Boss.Post("SendToResults.aspx", Send))
+        Assert.Contains("already has a Filter named <B>'Fred &amp; Co'</B>", Boss.Post("SendToResults.aspx", Send))
     End Sub
 
     <Fact>
@@ -112,12 +139,32 @@ Public Class FilterTests
         Boss.Get("FilterEditor.aspx?FilterType=B&UserID=hank&DataSourceID=" & WebUtility.UrlEncode(SourceID))
         Dim FilterID As String = AppFixture.Sql("SELECT FilterID FROM Filter WHERE UserID='hank' AND FilterType='B'")
         Assert.Contains("has been saved", SaveFilter(Boss, SourceID, "Base Filter", "B", FilterID, "|Region|Equals|West|A"))
-        Assert.Contains("<B>Region</B></FONT> <FONT COLOR=Teal><B>Equals</B></FONT> West", Boss.Get("ViewEditBaseFilters.aspx?UserID=hank"))
+        ' the description, in a script string
+        Assert.Contains("<B>Region</B></FONT> <FONT COLOR=Teal><B>Equals</B></FONT> West".Replace("<", "\u003c").Replace(">", "\u003e"), Boss.Get("ViewEditBaseFilters.aspx?UserID=hank"))
 
         Dim Hank As Browser = Browser.LogOn(App.Port, "hank", "admin")
         Dim ReportID As String = ReportTests.SaveReport(Hank, SourceID, "Regions", "Detail", "NA", "Region|A|N|N", "Amount|N|N|Y")
         Dim Report As String = ReportTests.Generate(Hank, SourceID, ReportID, "", "ViewPrint")
         Assert.Contains("300.00", Report)
         Assert.DoesNotContain("East", Report)
+
+        ' a user neither opens nor saves the base filter of another
+        Hank.Get("FilterEditor.aspx?FilterType=B&UserID=boss&DataSourceID=" & WebUtility.UrlEncode(SourceID))
+        Assert.Equal("0", AppFixture.Sql("SELECT COUNT(*) FROM Filter WHERE UserID='boss' AND FilterType='B'"))
+        SaveFilter(Boss, SourceID, "Boss Only", "U", "NEW", "|Region|Equals|East|A")
+        Dim BossFilterID As String = AppFixture.Sql("SELECT FilterID FROM Filter WHERE FilterName='Boss Only'")
+        SaveFilter(Hank, SourceID, "Base Filter", "B", BossFilterID, "|Region|Equals|North|A")
+        SaveFilter(Hank, SourceID, "Base Filter", "B", FilterID, "|Region|Equals|North|A")
+        Assert.Equal("Region = 'East'" & vbLf & "Region = 'West'", AppFixture.Sql("SELECT WHEREClause FROM Filter WHERE FilterID IN ('" & BossFilterID & "','" & FilterID & "') ORDER BY FilterType DESC"))
+
+        ' the base filters page shows a user ID, a name and a description as they are
+        App.AddUser("q&a")
+        Boss.Get("FilterEditor.aspx?FilterType=B&UserID=q%26a&DataSourceID=" & WebUtility.UrlEncode(SourceID))
+        AppFixture.Sql("UPDATE DataSourceColumns SET Description='Rep''s Region' WHERE DataSourceID='" & SourceID & "' AND ColumnName='Region'")
+        SaveFilter(Boss, SourceID, "Base Filter", "B", AppFixture.Sql("SELECT FilterID FROM Filter WHERE UserID='q&a'"), "|Region|Equals|West|A")
+        Dim Page As String = Boss.Get("ViewEditBaseFilters.aspx?UserID=q%26a")
+        Assert.Contains("q&amp;a (q&amp;a)</B>", Page)
+        Assert.Contains("VALUE='q&amp;a'", Page)
+        Assert.Contains("Rep\u0027s Region", Page)
     End Sub
 End Class

@@ -60,6 +60,15 @@ Public Class GenerateTests
             "ddFieldNames0", "Region", "ddOperators0", "=", "ddValues0", "West", "ddNumParams", "1")
         AssertInOrder(Page, "Drill Detail Title", ">West<", ">75.25<", ">West<", ">300.00<", "Grand Total:", ">375.25<")
         Assert.DoesNotContain("East", Page)
+
+        ' a value with quotes and an ampersand, in the drill-down's description and in the script that drills further down
+        AppFixture.Sql("CREATE TABLE Quoted AS SELECT * FROM Sales; UPDATE Quoted SET Region='Tom''s ""Best"" & Co' WHERE Region='West'", AppFixture.DataDatabase)
+        Dim QuotedID As String = App.AddDataSource("Quoted Sales", "Quoted")
+        DetailID = ReportTests.SaveReport(Boss, QuotedID, "Quoted Detail", "Detail", "NA", "Region|N|N|N", "Amount|N|N|Y")
+        SummaryID = ReportTests.SaveReport(Boss, QuotedID, "Quoted Summary", "Summary", DetailID, "Region|A|Y|N", "Amount|N|N|Y")
+        Page = Boss.Post("GenerateReport.aspx", "ReportID", SummaryID, "FilterID", "ALL",
+            "ddFieldNames0", "Region", "ddOperators0", "=", "ddValues0", "Tom's ""Best"" & Co", "ddNumParams", "1")
+        AssertInOrder(Page, "ddValues[0] = ""Tom\u0027s \""Best\"" & Co"";", "<B>Equals</B></FONT> Tom&#39;s &quot;Best&quot; &amp; Co", ">375.25<")
     End Sub
 
     Private Function Download(ByVal User As Browser, ByVal SourceID As String, ByVal ReportID As String, ByVal Format As String, ByVal Extension As String) As Byte()

@@ -11,6 +11,12 @@ Public Class LogonTests
         Dim Page As String = New Browser(App.Port).Get("Logon.aspx")
         Assert.Contains("Please Log On", Page)
         Assert.Contains("Copyright &copy; 2003", Page)
+        ' another browser gets only the page that names the browsers it needs
+        Dim Other As New Browser(App.Port, UserAgent:="Mozilla/5.0 (X11; Linux x86_64) Chrome/120.0")
+        Page = Other.Get("Logon.aspx")
+        Assert.Contains("This application requires", Page)
+        Assert.DoesNotContain("Please Log On", Page)
+        Assert.DoesNotContain("Welcome To", Other.Post("Logon.aspx", "UserID", "boss", "Password", "admin"))
     End Sub
 
     <Fact>
@@ -39,7 +45,16 @@ Public Class LogonTests
         Assert.DoesNotContain("Welcome To", Page)
         Page = User.Post("ChangePassword.aspx", "OldPassword", "wrong", "NewPassword", "x", "ConfirmNewPassword", "x")
         Assert.Contains("*** Incorrect Old Password ***", Page)
+        Assert.Contains("NAME=Expired VALUE='It&#39;s'", User.Get("ChangePassword.aspx?Expired=It%27s"))
         Browser.LogOn(App.Port, "boss", "admin")
+
+        ' a user ID with an apostrophe
+        App.AddUser("o'neil")
+        User = New Browser(App.Port)
+        Assert.Contains("Change Password", User.Post("Logon.aspx", "UserID", "o'neil", "Password", "admin", "ChangePassword", "on"))
+        Assert.NotEqual("NULL", AppFixture.Sql("SELECT LastLogonDate FROM Users WHERE UserID='o''neil'"))
+        Assert.Contains("Your password has been changed.", User.Post("ChangePassword.aspx", "OldPassword", "admin", "NewPassword", "n3w", "ConfirmNewPassword", "n3w"))
+        Browser.LogOn(App.Port, "o'neil", "n3w")
     End Sub
 
     <Fact>

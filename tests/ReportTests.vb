@@ -67,6 +67,12 @@ Public Class ReportTests
         Assert.Equal("Amount,Region", AppFixture.Sql("SELECT SELECTClause FROM Report WHERE ReportID='" & ReportID & "'"))
         Assert.NotEqual(ReportID, SaveReport(Boss, SourceID, "Mine Too", "Detail", "NA", "Region|N|N|N"))
         Assert.Equal("2", AppFixture.Sql("SELECT COUNT(*) FROM Report WHERE DataSourceID='" & SourceID & "'"))
+
+        ' a save that fails, here on a title too long for its column, keeps the report it would replace
+        Assert.Contains("An error occurred when saving the Report.", Boss.Post("SaveReport.aspx", "DataSourceID", SourceID, "ReportID", ReportID,
+            "ReportType", "Detail", "ReportName", "Mine", "ReportTitle", New String("x"c, 300), "ReportSubTitle", "", "DrillDownToID", "NA",
+            "NumReportFields", "1", "ReportField0", "Quantity", "ReportFieldsOrderBy0", "N", "ReportFieldsGroupBy0", "false", "ReportFieldsTotal0", "false"))
+        Assert.Equal("Amount,Region" & vbTab & "2", AppFixture.Sql("SELECT SELECTClause,(SELECT COUNT(*) FROM ReportDetail d WHERE d.ReportID=r.ReportID) FROM Report r WHERE ReportID='" & ReportID & "'"))
     End Sub
 
     <Fact>
@@ -77,7 +83,14 @@ Public Class ReportTests
         Dim SummaryID As String = SaveReport(Boss, SourceID, "Summary", "Summary", ReportID, "Region|N|Y|N")
         Assert.Contains("'RenameReport;" & ReportID & "',true)", Boss.Post("RenameReport.aspx", "ReportID", ReportID, "NewReportName", "New Report"))
         Assert.Equal("New Report", AppFixture.Sql("SELECT ReportName FROM Report WHERE ReportID='" & ReportID & "'"))
-        Assert.Contains("'DeleteReport;" & ReportID & "',true)", Boss.Post("DeleteReport.aspx", "ReportID", ReportID))
+        ' another user's report is not theirs to rename
+        App.AddUser("lena")
+        Assert.Contains("could not be found", Browser.LogOn(App.Port, "lena", "admin").Post("RenameReport.aspx", "ReportID", ReportID, "NewReportName", "Taken"))
+        Assert.Equal("New Report", AppFixture.Sql("SELECT ReportName FROM Report WHERE ReportID='" & ReportID & "'"))
+        Boss.Post("RenameReport.aspx", "ReportID", ReportID, "NewReportName", "Bob's Report")
+        Dim Page As String = Boss.Post("DeleteReport.aspx", "ReportID", ReportID)
+        Assert.Contains("'DeleteReport;" & ReportID & "',true)", Page)
+        Assert.DoesNotContain("Bob's", Page)
         Assert.Equal("0" & vbTab & "0" & vbTab & "NA", AppFixture.Sql("SELECT (SELECT COUNT(*) FROM Report WHERE ReportID='" & ReportID & "')," &
             "(SELECT COUNT(*) FROM ReportDetail WHERE ReportID='" & ReportID & "'),(SELECT DrillDownToID FROM Report WHERE ReportID='" & SummaryID & "')"))
     End Sub
