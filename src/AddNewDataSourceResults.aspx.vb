@@ -46,8 +46,8 @@ Public Class AddNewDataSourceResults
 
             'Get the data source name in the request form
             'Form contains value, so add the new data source
-            Dim strQuoteChar As String
-            GetDataObjects(ApplicationDataProviderName, conn1, cmd1, strQuoteChar)
+            Dim strParameterString As String
+            GetDataObjects(ApplicationDataProviderName, conn1, cmd1, strParameterString)
             conn1.ConnectionString = ApplicationConnectionString
             conn1.Open()
             cmd1.Connection = conn1
@@ -72,9 +72,9 @@ Public Class AddNewDataSourceResults
 
             cmd1.CommandText = "INSERT INTO DataSource (DataSourceID,DataSourceName,DataProviderID,TableViewName,ConnectionString,IsOnline) " & _
                 " VALUES('" & strNewDataSourceID & "','" & Replace(Request.Form("DataSourceName"), "'", "''") & "','" & Replace(Request.Form("DataProviderID"), "'", "''") & _
-                       "','" & Replace(Request.Form("TableViewName"), "'", "''") & "'," & AddSQLParameter(cmd1, strQuoteChar, Request.Form("ConnectionString")) & ",'Y')"
+                       "','" & Replace(Request.Form("TableViewName"), "'", "''") & "'," & AddSQLParameter(cmd1, strParameterString, Request.Form("ConnectionString")) & ",'Y')"
             cmd1.ExecuteNonQuery()
-            UpdateDateTimeField(cmd1, strQuoteChar, "DataSource", "LastRefreshedDate", "DataSourceID='" & strNewDataSourceID & "'", Now)
+            UpdateDateTimeField(cmd1, strParameterString, "DataSource", "LastRefreshedDate", "DataSourceID='" & strNewDataSourceID & "'", Now)
 
             Dim strNewDataProviderName As String
             cmd1.CommandText = "SELECT DataProviderName FROM DataProvider WHERE DataProviderID='" & Replace(Request.Form("DataProviderID"), "'", "''") & "'"

@@ -10,7 +10,7 @@ Public Class AddNewUserResults
         Dim conn As IDbConnection
         Dim rdr As IDataReader
         Dim param As Object
-        Dim ivname As String
+        Dim strParameterString As String
 
         Try
             'Check the session variable to confirm user is logged in
@@ -38,7 +38,7 @@ Public Class AddNewUserResults
 
             'Get the user id in the request form
             'Display message if user already exists, otherwise add the new user
-            GetDataObjects(ApplicationDataProviderName, conn, cmd, ivname)
+            GetDataObjects(ApplicationDataProviderName, conn, cmd, strParameterString)
             conn.ConnectionString = ApplicationConnectionString
             conn.Open()
             cmd.Connection = conn
@@ -72,9 +72,9 @@ Public Class AddNewUserResults
             '6 character password, letters & numbers only
             If ApplicationUsesWindowsSecurity = "N" Then
                 strPassword = GenerateInitialPassword()
-                cmd.CommandText = "UPDATE Users SET Password = " & ivname & " WHERE UserID = '" & Replace(strUserID, "'", "''") & "'"
+                cmd.CommandText = "UPDATE Users SET Password = " & strParameterString & " WHERE UserID = '" & Replace(strUserID, "'", "''") & "'"
                 param = cmd.CreateParameter
-                param.ParameterName = ivname
+                param.ParameterName = strParameterString
                 Select Case LCase(ApplicationDataProviderName)
                     Case "system.data.oledb", "oracle.dataaccess", "microsoft.data.odbc"
                         param.DbType = DbType.AnsiString

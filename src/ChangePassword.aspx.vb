@@ -13,7 +13,7 @@ Public Class ChangePassword
       Dim sNewPassword As String
       Dim byteNewPassword As Byte()
 
-      Dim sWork As String
+      Dim sParameterString As String
 
       Dim oDBCommand As IDbCommand
       Dim oDBConnection As IDBConnection
@@ -99,14 +99,14 @@ Public Class ChangePassword
                GetDataObjects(ApplicationDataProviderName, _
                            oDBConnection, _
                            oDBCommand, _
-                           sWork)
+                           sParameterString)
 
                oDBConnection.ConnectionString = ApplicationConnectionString
                oDBConnection.Open()
                oDBCommand.Connection = oDBConnection
 
                oDBCommand.CommandText = "SELECT UserID,Password FROM Users" & _
-                                         " WHERE UserID = " & AddSQLParameter(oDBCommand, sWork, LCase(Session("User.UserID")))
+                                         " WHERE UserID = " & AddSQLParameter(oDBCommand, sParameterString, LCase(Session("User.UserID")))
 
                oDataReader = oDBCommand.ExecuteReader
 
@@ -122,9 +122,9 @@ Public Class ChangePassword
 
                   oDataReader.Close()
 
-                  oDBCommand.CommandText = "UPDATE Users SET Password = " & sWork & " WHERE UserID = "
+                  oDBCommand.CommandText = "UPDATE Users SET Password = " & sParameterString & " WHERE UserID = "
                   oParameter = oDBCommand.CreateParameter()
-                  oParameter.ParameterName = sWork
+                  oParameter.ParameterName = sParameterString
 
                   Select Case LCase(ApplicationDataProviderName)
                      Case "system.data.oledb", "oracle.dataaccess", "microsoft.data.odbc"
@@ -144,9 +144,9 @@ Public Class ChangePassword
                   oParameter.Direction = ParameterDirection.Input
                   oDBCommand.Parameters.Clear()
                   oDBCommand.Parameters.Add(oParameter)
-                  oDBCommand.CommandText &= AddSQLParameter(oDBCommand, sWork, Session("User.UserID"))
+                  oDBCommand.CommandText &= AddSQLParameter(oDBCommand, sParameterString, Session("User.UserID"))
                   oDBCommand.ExecuteNonQuery()
-                  UpdateDateTimeField(oDBCommand, sWork, "Users", "PasswordChangeDate", "UserID=", Now(), Session("User.UserID"))
+                  UpdateDateTimeField(oDBCommand, sParameterString, "Users", "PasswordChangeDate", "UserID=", Now(), Session("User.UserID"))
 
                   oDBConnection.Close()
                   oDBCommand.Dispose()

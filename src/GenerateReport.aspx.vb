@@ -69,9 +69,9 @@ Public Class GenerateReport
         CreatePDFFile = retval
     End Function
 
-    Private Function AddQueryParameter(ByVal Command As IDbCommand, ByVal DBDateFormat As String, ByVal Value As String) As String
+    Private Function AddQueryParameter(ByVal Command As IDbCommand, ByVal ParameterString As String, ByVal Value As String) As String
         Dim oParam As IDataParameter = Command.CreateParameter
-        Dim ParamPrefix As String = Left(DBDateFormat, 1)
+        Dim ParamPrefix As String = Left(ParameterString, 1)
         If ParamPrefix = "?" Then
             oParam.ParameterName = "?"
         Else
@@ -120,7 +120,7 @@ Public Class GenerateReport
         Dim SQLCommand As New System.Text.StringBuilder("")
         Dim TableViewName As String
         Dim oParam() As IDataParameter
-        Dim DBDateFormat As String
+        Dim ParameterString As String
         Dim ReportFormatString As String
         Dim ReportCurrencyPosition As String
 
@@ -185,14 +185,14 @@ Public Class GenerateReport
 
             End If
 
-            GetDataObjects(ApplicationDataProviderName, oConnection, oCommand, DBDateFormat)
+            GetDataObjects(ApplicationDataProviderName, oConnection, oCommand, ParameterString)
             oConnection.ConnectionString = ApplicationConnectionString
             oConnection.Open()
 
             oCommand.Connection = oConnection
             sSQL.Remove(0, sSQL.Length)
             oCommand.Parameters.Clear()
-            sSQL.Append("SELECT r.*,ds.LastRefreshedDate FROM Report r INNER JOIN DataSource ds ON ds.DataSourceID = r.DataSourceID WHERE r.ReportID=" & AddQueryParameter(oCommand, DBDateFormat, ReportID))
+            sSQL.Append("SELECT r.*,ds.LastRefreshedDate FROM Report r INNER JOIN DataSource ds ON ds.DataSourceID = r.DataSourceID WHERE r.ReportID=" & AddQueryParameter(oCommand, ParameterString, ReportID))
             oCommand.CommandText = sSQL.ToString()
             oResultSet = oCommand.ExecuteReader()
             oResultSet.Read()
@@ -216,9 +216,9 @@ Public Class GenerateReport
                 oResultSet.Close()
                 GlobalModule.MakeSQLFromReport(ReportID)
                 oCommand.Parameters.Clear()
-                UpdateDateTimeField(oCommand, DBDateFormat, "Report", "LastSavedDate", "ReportID='" & Replace(ReportID, "'", "''") & "'", Now())
+                UpdateDateTimeField(oCommand, ParameterString, "Report", "LastSavedDate", "ReportID='" & Replace(ReportID, "'", "''") & "'", Now())
                 oCommand.Parameters.Clear()
-                oCommand.CommandText = "SELECT SELECTClause,GROUPBYClause,ORDERBYClause FROM Report WHERE ReportID = " & AddQueryParameter(oCommand, DBDateFormat, ReportID)
+                oCommand.CommandText = "SELECT SELECTClause,GROUPBYClause,ORDERBYClause FROM Report WHERE ReportID = " & AddQueryParameter(oCommand, ParameterString, ReportID)
                 oResultSet = oCommand.ExecuteReader()
                 oResultSet.Read()
                 SQLSelect = oResultSet("SELECTClause")
@@ -230,7 +230,7 @@ Public Class GenerateReport
             'Get the DataSource name and table/view.
             sSQL.Remove(0, sSQL.Length)
             oCommand.Parameters.Clear()
-            sSQL.Append("SELECT TableViewName FROM DataSource WHERE DataSourceID=" & AddQueryParameter(oCommand, DBDateFormat, ReportType.DataSourceID))
+            sSQL.Append("SELECT TableViewName FROM DataSource WHERE DataSourceID=" & AddQueryParameter(oCommand, ParameterString, ReportType.DataSourceID))
             oCommand.CommandText = sSQL.ToString()
             oResultSet = oCommand.ExecuteReader()
             oResultSet.Read()
@@ -246,7 +246,7 @@ Public Class GenerateReport
                 Dim FilterIndex As Integer
                 For FilterIndex = 0 To UBound(FilterArray)
                     If FilterIndex > 0 Then FilterIDList.Append(",")
-                    FilterIDList.Append(AddQueryParameter(oCommand, DBDateFormat, FilterArray(FilterIndex)))
+                    FilterIDList.Append(AddQueryParameter(oCommand, ParameterString, FilterArray(FilterIndex)))
                 Next
                 sSQL.Append("SELECT * FROM Filter WHERE FilterID IN (" & FilterIDList.ToString() & ") ORDER BY FilterName")
                 oCommand.CommandText = sSQL.ToString()
@@ -302,7 +302,7 @@ Public Class GenerateReport
 
             sSQL.Remove(0, sSQL.Length)
             oCommand.Parameters.Clear()
-            sSQL.Append("SELECT ds.ConnectionString,dp.DataProviderName FROM DataSource ds INNER JOIN DataProvider dp ON dp.DataProviderID = ds.DataProviderID WHERE ds.DataSourceID=" & AddQueryParameter(oCommand, DBDateFormat, ReportType.DataSourceID))
+            sSQL.Append("SELECT ds.ConnectionString,dp.DataProviderName FROM DataSource ds INNER JOIN DataProvider dp ON dp.DataProviderID = ds.DataProviderID WHERE ds.DataSourceID=" & AddQueryParameter(oCommand, ParameterString, ReportType.DataSourceID))
             oCommand.CommandText = sSQL.ToString()
             oResultSet = oCommand.ExecuteReader()
             If oResultSet.Read() = True Then
@@ -319,8 +319,8 @@ Public Class GenerateReport
             sSQL.Remove(0, sSQL.Length)
             oCommand.Parameters.Clear()
             sSQL.Append("SELECT FilterID,LastSavedDate,WHEREClause FROM Filter " _
-                    & "WHERE UserID=" & AddQueryParameter(oCommand, DBDateFormat, CStr(Session("User.UserID"))) & " " _
-                    & "AND DataSourceID=" & AddQueryParameter(oCommand, DBDateFormat, ReportType.DataSourceID) & " " _
+                    & "WHERE UserID=" & AddQueryParameter(oCommand, ParameterString, CStr(Session("User.UserID"))) & " " _
+                    & "AND DataSourceID=" & AddQueryParameter(oCommand, ParameterString, ReportType.DataSourceID) & " " _
                     & "AND FilterType='B'")
             oCommand.CommandText = sSQL.ToString()
             oResultSet = oCommand.ExecuteReader()
@@ -361,7 +361,7 @@ Public Class GenerateReport
             'Get all available Datasource columns for report.
             sSQL.Remove(0, sSQL.Length)
             oCommand.Parameters.Clear()
-            sSQL.Append("SELECT ColumnName,Description,DataType FROM DataSourceColumns WHERE DataSourceID=" & AddQueryParameter(oCommand, DBDateFormat, ReportType.DataSourceID) _
+            sSQL.Append("SELECT ColumnName,Description,DataType FROM DataSourceColumns WHERE DataSourceID=" & AddQueryParameter(oCommand, ParameterString, ReportType.DataSourceID) _
                 & " ORDER BY ColumnName")
             oCommand.CommandText = sSQL.ToString()
             oResultSet = oCommand.ExecuteReader()
@@ -384,8 +384,8 @@ Public Class GenerateReport
             sSQL.Append("SELECT rd.*,dsc.Description,dsc.DataType,dsc.IsCurrency,dsc.Decimals,dsc.Width,dsc.Heading " _
                     & "FROM ReportDetail rd INNER JOIN DataSourceColumns dsc " _
                         & "ON dsc.ColumnName = rd.ColumnName " _
-                    & "WHERE rd.ReportID=" & AddQueryParameter(oCommand, DBDateFormat, ReportID) & " " _
-                        & "AND dsc.DataSourceID=" & AddQueryParameter(oCommand, DBDateFormat, ReportType.DataSourceID) & " " _
+                    & "WHERE rd.ReportID=" & AddQueryParameter(oCommand, ParameterString, ReportID) & " " _
+                        & "AND dsc.DataSourceID=" & AddQueryParameter(oCommand, ParameterString, ReportType.DataSourceID) & " " _
                     & "ORDER BY rd.ColumnNumber")
             oCommand.CommandText = sSQL.ToString()
             oResultSet = oCommand.ExecuteReader()
@@ -448,7 +448,7 @@ Public Class GenerateReport
             ReportType.NumGroups = ReportType.NumGroups - 1
             GetDrillDownParams(ReportType.DrillDown, GetDataParams, Request)
 
-            GetDataObjects(DataProviderName, oConnection2, oCommand2, DBDateFormat)
+            GetDataObjects(DataProviderName, oConnection2, oCommand2, ParameterString)
             oConnection2.ConnectionString = ConnectionString
 
             oConnection2.Open()
@@ -461,7 +461,7 @@ Public Class GenerateReport
             sSQL.Append(SQLSelect & " ")
             sSQL.Append("FROM " & TableViewName & " ")
             sSQL.Append(ReportModule.MakeWHEREClause(Session("User.UserID"), ReportType, _
-                        DefaultFilterWHEREClause, sFilterAND, DBDateFormat, ReportDateClause))
+                        DefaultFilterWHEREClause, sFilterAND, ParameterString, ReportDateClause))
 
             sSQL.Append(SQLGroupBy & " ")
             sSQL.Append(SQLOrderBy & " ")
@@ -474,11 +474,11 @@ Public Class GenerateReport
                 For p = 0 To UBound(ReportDateClause, 1)
                     ReDim Preserve oParam(p)
                     oParam(p) = oCommand2.CreateParameter
-                    Dim DateFormatChar As String = Left(DBDateFormat, 1)
-                    If DateFormatChar = "?" Then
+                    Dim ParamPrefix As String = Left(ParameterString, 1)
+                    If ParamPrefix = "?" Then
                         oParam(p).ParameterName = "?"
                     Else
-                        oParam(p).ParameterName = Left(DBDateFormat, 1) & "p" & p.ToString
+                        oParam(p).ParameterName = Left(ParameterString, 1) & "p" & p.ToString
                     End If
                     oParam(p).Direction = Data.ParameterDirection.Input
                     oParam(p).Value = ReportDateClause(p)

@@ -8,7 +8,7 @@ Public Class Logon
 
     Sub Main()
 
-        Dim ConnectionString As String
+        Dim ParameterString As String
         Dim Cmd As IDbCommand
         Dim Conn As IDbConnection
         Dim Rdr As IDataReader
@@ -66,7 +66,7 @@ Public Class Logon
                 ' Change Backslash To A Forward Slash
                 UserName = Replace(UserName, "\", "/")
 
-                GetDataObjects(ApplicationDataProviderName, Conn, Cmd, ConnectionString)
+                GetDataObjects(ApplicationDataProviderName, Conn, Cmd, ParameterString)
                 Conn.ConnectionString = ApplicationConnectionString
                 Conn.Open()
                 Cmd.Connection = Conn
@@ -86,7 +86,7 @@ Public Class Logon
                     Session("User.Browser") = Request.ServerVariables("HTTP_USER_AGENT")
 
                     Rdr.Close()
-                    UpdateDateTimeField(Cmd, ConnectionString, "Users", "LastLogonDate", "UserID=", Now(), Session("User.UserID"))
+                    UpdateDateTimeField(Cmd, ParameterString, "Users", "LastLogonDate", "UserID=", Now(), Session("User.UserID"))
 
                     Conn.Close()
                     Rdr = Nothing
@@ -206,7 +206,7 @@ Public Class Logon
 
             ' Process The Logon
             ' *****************
-            GetDataObjects(ApplicationDataProviderName, Conn, Cmd, ConnectionString)
+            GetDataObjects(ApplicationDataProviderName, Conn, Cmd, ParameterString)
             Conn.ConnectionString = ApplicationConnectionString
             Conn.Open()
             Cmd.Connection = Conn
@@ -252,7 +252,7 @@ Public Class Logon
                     Session("User.Browser") = Request.ServerVariables("HTTP_USER_AGENT")
 
                     Rdr.Close()
-                    UpdateDateTimeField(Cmd, ConnectionString, "Users", "LastLogonDate", "UserID=", Now(), Session("User.UserID"))
+                    UpdateDateTimeField(Cmd, ParameterString, "Users", "LastLogonDate", "UserID=", Now(), Session("User.UserID"))
 
                     Conn.Close()
                     Rdr = Nothing

@@ -44,8 +44,8 @@ Public Class RefreshDataSourceColumns : Inherits Page
             '  Open the Application database.
             '--------------------------------
             Dim cmdDB1 As IDbCommand
-            Dim strDatabaseType As String
-            GetDataObjects(ApplicationDataProviderName, cnnDB1, cmdDB1, strDatabaseType)
+            Dim strParameterString As String
+            GetDataObjects(ApplicationDataProviderName, cnnDB1, cmdDB1, strParameterString)
             cnnDB1.ConnectionString = ApplicationConnectionString
             cnnDB1.Open()
 
@@ -288,7 +288,7 @@ Public Class RefreshDataSourceColumns : Inherits Page
 
             '  Update the LastRefreshedDate.
             '-------------------------------
-            UpdateDateTimeField(cmdDB1, strDatabaseType, "DataSource", "LastRefreshedDate", "DataSourceID = '" & strDataSourceID & "'", Now())
+            UpdateDateTimeField(cmdDB1, strParameterString, "DataSource", "LastRefreshedDate", "DataSourceID = '" & strDataSourceID & "'", Now())
             cmdDB1.Transaction.Commit()
 
             '  Close the open database connections.

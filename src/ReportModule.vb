@@ -1841,7 +1841,6 @@ Module ReportModule
     Dim commandDSC As IDbCommand
     Dim connectionDSC As IDbConnection
     Dim DSCdr As IDataReader
-    Dim connString As String
     Dim FilterDef As String
     Dim ParameterIndex As Integer
     Dim ParameterPrefix As String
@@ -1851,7 +1850,7 @@ Module ReportModule
     Dim DrillDownWHEREClause As String
     Dim sql As New System.Text.StringBuilder("")
 
-    Call GetDataObjects(ApplicationDataProviderName, connectionDSC, commandDSC, connString)
+    Call GetDataObjects(ApplicationDataProviderName, connectionDSC, commandDSC)
     connectionDSC.ConnectionString = ApplicationConnectionString
     connectionDSC.Open()
     commandDSC.Connection = connectionDSC

@@ -21,7 +21,7 @@ Public Class SaveFilter
         Dim cmdCommand As IDbCommand
         Dim rstFilter As IDataReader
         Dim bNewRecord As Boolean
-        Dim strProviderName As String
+        Dim strParameterString As String
         Dim lngCtr As Integer
         Dim strFinalMessage As String
         Dim sb As New StringBuilder("")
@@ -69,7 +69,7 @@ Public Class SaveFilter
                 'No invalid Dates
                 'Use the helper function from the module to get data objects
                 GetDataObjects(ApplicationDataProviderName, cnnDatabase, _
-                            cmdCommand, strProviderName)
+                            cmdCommand, strParameterString)
 
                 'Set the connection string and then open the connection
                 cnnDatabase.ConnectionString = ApplicationConnectionString
@@ -134,7 +134,7 @@ Public Class SaveFilter
                     cmdCommand.ExecuteNonQuery()
 
                     'Update the LastSavedDate field
-                    UpdateDateTimeField(cmdCommand, strProviderName, "Filter", _
+                    UpdateDateTimeField(cmdCommand, strParameterString, "Filter", _
                                         "LastSavedDate", "FilterID='" & SqlText(strFilterID) & "'", _
                                         Now())
                 Else
@@ -143,7 +143,7 @@ Public Class SaveFilter
 
                     'Only an administrator saves a Basic filter, and only a Basic filter
                     cmdCommand.CommandText = "SELECT FilterID FROM Filter WHERE FilterID=" & _
-                        AddSQLParameter(cmdCommand, strProviderName, strFilterID) & " AND FilterType='B'"
+                        AddSQLParameter(cmdCommand, strParameterString, strFilterID) & " AND FilterType='B'"
                     rstFilter = cmdCommand.ExecuteReader()
                     If Not rstFilter.Read() Or Session("User.SecurityLevel") <> "A" Then
                         Throw New UnauthorizedAccessException("The Basic filter can't be saved.")

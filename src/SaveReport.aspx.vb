@@ -20,7 +20,7 @@ Public Class SaveReport
         Dim cmdDatabase As IDbCommand
         Dim bTotal As Char
         Dim bGroupBy As Char
-        Dim strProviderName As String
+        Dim strParameterString As String
         Dim bNewRecord As Boolean
         Dim strFinalMessage As String
         Dim sb As New StringBuilder("")
@@ -36,7 +36,7 @@ Public Class SaveReport
         Try
             'Use the helper function from the module to get data objects
             GetDataObjects(ApplicationDataProviderName, cnnDatabase, _
-                        cmdDatabase, strProviderName)
+                        cmdDatabase, strParameterString)
 
             'Set the connection string and then open the connection
             cnnDatabase.ConnectionString = ApplicationConnectionString
@@ -101,7 +101,7 @@ Public Class SaveReport
             cmdDatabase.ExecuteNonQuery()
 
             'Update the LastSavedDate field
-            UpdateDateTimeField(cmdDatabase, strProviderName, "Report", _
+            UpdateDateTimeField(cmdDatabase, strParameterString, "Report", _
                                 "LastSavedDate", "ReportID='" & SqlText(strNewReportID) & "'", _
                                 Now())
 

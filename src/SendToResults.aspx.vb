@@ -5,7 +5,7 @@ Public Class SendToResults
 
 	Public Sub Main()
 
-		Dim sSQLConnectionString As String
+		Dim sParameterString As String
 		Dim sSQLConnectionString2 As String
 		Dim sDataProviderType As String
 		Dim bAccessAllDataSources As Boolean
@@ -100,7 +100,7 @@ Public Class SendToResults
 			Response.Write("</TABLE>" & vbCrLf)
 			Response.Write("<BR>" & vbCrLf)
 
-			GetDataObjects(ApplicationDataProviderName, objSendToConn, objSendToCmd, sSQLConnectionString)
+			GetDataObjects(ApplicationDataProviderName, objSendToConn, objSendToCmd, sParameterString)
 			objSendToConn.ConnectionString = ApplicationConnectionString
 			objSendToConn.Open()
 			objSendToCmd.Connection = objSendToConn
@@ -115,14 +115,14 @@ Public Class SendToResults
 			' ************************************************************************************
 			sAccessibleDataSources = ""
 			objSendToCmd.Parameters.Clear()
-			objSendToCmd.CommandText = "SELECT AccessAllDataSources FROM Users WHERE UserID = " & AddParameter(objSendToCmd, sSQLConnectionString, 1, sSendToUserID)
+			objSendToCmd.CommandText = "SELECT AccessAllDataSources FROM Users WHERE UserID = " & AddParameter(objSendToCmd, sParameterString, 1, sSendToUserID)
 			objSendToReader = objSendToCmd.ExecuteReader()
 			objSendToReader.Read()
 
 			If objSendToReader("AccessAllDataSources") = "N" Then
 				objSendToReader.Close()
 				objSendToCmd.Parameters.Clear()
-				objSendToCmd.CommandText = "SELECT DataSourceID FROM UserDataSource WHERE UserID = " & AddParameter(objSendToCmd, sSQLConnectionString, 1, sSendToUserID)
+				objSendToCmd.CommandText = "SELECT DataSourceID FROM UserDataSource WHERE UserID = " & AddParameter(objSendToCmd, sParameterString, 1, sSendToUserID)
 				objSendToReader = objSendToCmd.ExecuteReader()
 				' ",id1,id2,": not empty even when the user may use no data source
 				sAccessibleDataSources = ","
@@ -143,7 +143,7 @@ Public Class SendToResults
 
 			' Get Data Source Information
 			objSendToCmd.Parameters.Clear()
-			objSendToCmd.CommandText = "SELECT DataSourceName FROM DataSource WHERE DataSourceID = " & AddParameter(objSendToCmd, sSQLConnectionString, 1, sDataSourceID)
+			objSendToCmd.CommandText = "SELECT DataSourceName FROM DataSource WHERE DataSourceID = " & AddParameter(objSendToCmd, sParameterString, 1, sDataSourceID)
 			objSendToReader = objSendToCmd.ExecuteReader()
 			objSendToReader.Read()
 			sDataSourceName = objSendToReader("DataSourceName")
@@ -154,13 +154,13 @@ Public Class SendToResults
 				' Check if the send to user already has a Report by the same name
 				objSendToCmd.Parameters.Clear()
 				If sSendToType = "R" Then
-					objSendToCmd.CommandText = "SELECT * FROM Report WHERE UserID = " & AddParameter(objSendToCmd, sSQLConnectionString, 1, sSendToUserID) & _
-						" AND DataSourceID = " & AddParameter(objSendToCmd, sSQLConnectionString, 2, sDataSourceID) & _
-						" AND ReportName = " & AddParameter(objSendToCmd, sSQLConnectionString, 3, sName)
+					objSendToCmd.CommandText = "SELECT * FROM Report WHERE UserID = " & AddParameter(objSendToCmd, sParameterString, 1, sSendToUserID) & _
+						" AND DataSourceID = " & AddParameter(objSendToCmd, sParameterString, 2, sDataSourceID) & _
+						" AND ReportName = " & AddParameter(objSendToCmd, sParameterString, 3, sName)
 				Else
-					objSendToCmd.CommandText = "SELECT * FROM Filter WHERE UserID = " & AddParameter(objSendToCmd, sSQLConnectionString, 1, sSendToUserID) & _
-						" AND DataSourceID = " & AddParameter(objSendToCmd, sSQLConnectionString, 2, sDataSourceID) & _
-						" AND FilterName = " & AddParameter(objSendToCmd, sSQLConnectionString, 3, sName)
+					objSendToCmd.CommandText = "SELECT * FROM Filter WHERE UserID = " & AddParameter(objSendToCmd, sParameterString, 1, sSendToUserID) & _
+						" AND DataSourceID = " & AddParameter(objSendToCmd, sParameterString, 2, sDataSourceID) & _
+						" AND FilterName = " & AddParameter(objSendToCmd, sParameterString, 3, sName)
 				End If
 				objSendToReader = objSendToCmd.ExecuteReader()
 				If objSendToReader.Read() Then
@@ -183,9 +183,9 @@ Public Class SendToResults
 
 					' Get the Original Report
 					objSendToCmd.Parameters.Clear()
-					objSendToCmd.CommandText = "SELECT * FROM Report WHERE UserID = " & AddParameter(objSendToCmd, sSQLConnectionString, 1, Session("User.UserID")) & _
-						" AND DataSourceID = " & AddParameter(objSendToCmd, sSQLConnectionString, 2, sDataSourceID) & _
-						" AND ReportID = " & AddParameter(objSendToCmd, sSQLConnectionString, 3, sSendToID)
+					objSendToCmd.CommandText = "SELECT * FROM Report WHERE UserID = " & AddParameter(objSendToCmd, sParameterString, 1, Session("User.UserID")) & _
+						" AND DataSourceID = " & AddParameter(objSendToCmd, sParameterString, 2, sDataSourceID) & _
+						" AND ReportID = " & AddParameter(objSendToCmd, sParameterString, 3, sSendToID)
 					objSendToReader = objSendToCmd.ExecuteReader()
 					objSendToReader.Read()
 					sOriginalReportID = objSendToReader("ReportID")
@@ -203,9 +203,9 @@ Public Class SendToResults
 
 					' Get the Original Filter
 					objSendToCmd.Parameters.Clear()
-					objSendToCmd.CommandText = "SELECT * FROM Filter WHERE UserID = " & AddParameter(objSendToCmd, sSQLConnectionString, 1, Session("User.UserID")) & _
-						" AND DataSourceID = " & AddParameter(objSendToCmd, sSQLConnectionString, 2, sDataSourceID) & _
-						" AND FilterID = " & AddParameter(objSendToCmd, sSQLConnectionString, 3, sSendToID)
+					objSendToCmd.CommandText = "SELECT * FROM Filter WHERE UserID = " & AddParameter(objSendToCmd, sParameterString, 1, Session("User.UserID")) & _
+						" AND DataSourceID = " & AddParameter(objSendToCmd, sParameterString, 2, sDataSourceID) & _
+						" AND FilterID = " & AddParameter(objSendToCmd, sParameterString, 3, sSendToID)
 					objSendToReader = objSendToCmd.ExecuteReader()
 					objSendToReader.Read()
 					sOriginalFilterID = objSendToReader("FilterID")
@@ -228,40 +228,40 @@ Public Class SendToResults
 					objSendToCmd.Parameters.Clear()
 					objSendToCmd.CommandText = "INSERT INTO Report " & _
 					"(ReportID,UserID,DataSourceID,ReportName,ReportTitle,ReportSubTitle,DetailSummaryFlag,SELECTClause,GROUPBYClause,ORDERBYClause,DrillDownToID) " & _
-					"VALUES (" & AddParameter(objSendToCmd, sSQLConnectionString, 1, sReportFilterID) & "," & _
-					AddParameter(objSendToCmd, sSQLConnectionString, 2, sSendToUserID) & "," & _
-					AddParameter(objSendToCmd, sSQLConnectionString, 3, sDataSourceID) & "," & _
-					AddParameter(objSendToCmd, sSQLConnectionString, 4, sName) & "," & _
-					AddParameter(objSendToCmd, sSQLConnectionString, 5, sReportTitle) & "," & _
-					AddParameter(objSendToCmd, sSQLConnectionString, 6, sReportSubTitle) & "," & _
-					AddParameter(objSendToCmd, sSQLConnectionString, 7, sDetailSummaryFlag) & "," & _
-					AddParameter(objSendToCmd, sSQLConnectionString, 8, sSELECT) & "," & _
-					AddParameter(objSendToCmd, sSQLConnectionString, 9, sGROUPBY) & "," & _
-					AddParameter(objSendToCmd, sSQLConnectionString, 10, sORDERBY) & ",'" & "NA" & "')"
+					"VALUES (" & AddParameter(objSendToCmd, sParameterString, 1, sReportFilterID) & "," & _
+					AddParameter(objSendToCmd, sParameterString, 2, sSendToUserID) & "," & _
+					AddParameter(objSendToCmd, sParameterString, 3, sDataSourceID) & "," & _
+					AddParameter(objSendToCmd, sParameterString, 4, sName) & "," & _
+					AddParameter(objSendToCmd, sParameterString, 5, sReportTitle) & "," & _
+					AddParameter(objSendToCmd, sParameterString, 6, sReportSubTitle) & "," & _
+					AddParameter(objSendToCmd, sParameterString, 7, sDetailSummaryFlag) & "," & _
+					AddParameter(objSendToCmd, sParameterString, 8, sSELECT) & "," & _
+					AddParameter(objSendToCmd, sParameterString, 9, sGROUPBY) & "," & _
+					AddParameter(objSendToCmd, sParameterString, 10, sORDERBY) & ",'" & "NA" & "')"
 					objSendToCmd.ExecuteNonQuery()
 					objSendToCmd.Parameters.Clear()
-					UpdateDateTimeField(objSendToCmd, sSQLConnectionString, "Report", "LastSavedDate", "ReportID='" & sReportFilterID & "'", dtLastSavedDate)
+					UpdateDateTimeField(objSendToCmd, sParameterString, "Report", "LastSavedDate", "ReportID='" & sReportFilterID & "'", dtLastSavedDate)
 				Else
 
 					' Insert the filter record
 					objSendToCmd.Parameters.Clear()
 					objSendToCmd.CommandText = "INSERT INTO Filter " & _
 					"(FilterID,UserID,DataSourceID,FilterName,FilterType,FilterDescription,FilterDescriptionTextOnly) " & _
-					"VALUES (" & AddParameter(objSendToCmd, sSQLConnectionString, 1, sReportFilterID) & "," & _
-					AddParameter(objSendToCmd, sSQLConnectionString, 2, sSendToUserID) & "," & _
-					AddParameter(objSendToCmd, sSQLConnectionString, 3, sDataSourceID) & "," & _
-					AddParameter(objSendToCmd, sSQLConnectionString, 4, sName) & "," & _
-					AddParameter(objSendToCmd, sSQLConnectionString, 5, sFilterType) & "," & _
-					AddParameter(objSendToCmd, sSQLConnectionString, 6, sFilterDescription) & "," & _
-					AddParameter(objSendToCmd, sSQLConnectionString, 7, sFilterDescriptionTextOnly) & ")"
+					"VALUES (" & AddParameter(objSendToCmd, sParameterString, 1, sReportFilterID) & "," & _
+					AddParameter(objSendToCmd, sParameterString, 2, sSendToUserID) & "," & _
+					AddParameter(objSendToCmd, sParameterString, 3, sDataSourceID) & "," & _
+					AddParameter(objSendToCmd, sParameterString, 4, sName) & "," & _
+					AddParameter(objSendToCmd, sParameterString, 5, sFilterType) & "," & _
+					AddParameter(objSendToCmd, sParameterString, 6, sFilterDescription) & "," & _
+					AddParameter(objSendToCmd, sParameterString, 7, sFilterDescriptionTextOnly) & ")"
 					objSendToCmd.ExecuteNonQuery()
 					objSendToCmd.Parameters.Clear()
 
-					UpdateDateTimeField(objSendToCmd, sSQLConnectionString, "Filter", "LastSavedDate", "FilterID='" & sReportFilterID & "'", dtLastSavedDate)
+					UpdateDateTimeField(objSendToCmd, sParameterString, "Filter", "LastSavedDate", "FilterID='" & sReportFilterID & "'", dtLastSavedDate)
 
-					objSendToCmd.CommandText = "UPDATE Filter SET WHEREClause = " & sSQLConnectionString & " WHERE FilterID = '" & sReportFilterID & "'"
+					objSendToCmd.CommandText = "UPDATE Filter SET WHEREClause = " & sParameterString & " WHERE FilterID = '" & sReportFilterID & "'"
 					objParam = objSendToCmd.CreateParameter
-					objParam.ParameterName = sSQLConnectionString
+					objParam.ParameterName = sParameterString
 					objParam.Direction = ParameterDirection.Input
 					objParam.Size = 65535
 					objParam.Value = sWhereClause
@@ -276,7 +276,7 @@ Public Class SendToResults
 
 					' Copy the ReportDetail records
 					objSendToCmd.Parameters.Clear()
-					objSendToCmd.CommandText = "SELECT * FROM ReportDetail WHERE ReportID = " & AddParameter(objSendToCmd, sSQLConnectionString, 1, sSendToID)
+					objSendToCmd.CommandText = "SELECT * FROM ReportDetail WHERE ReportID = " & AddParameter(objSendToCmd, sParameterString, 1, sSendToID)
 					objSendToReader = objSendToCmd.ExecuteReader()
 					Do While objSendToReader.Read
 						iColumnNumber = objSendToReader("ColumnNumber")
@@ -288,12 +288,12 @@ Public Class SendToResults
 						objSendToCmd2.Parameters.Clear()
 						objSendToCmd2.CommandText = "INSERT INTO ReportDetail " & _
 						"(ReportID,ColumnNumber,ColumnName,OrderBy,GroupBy,Total) " & _
-						"VALUES (" & AddParameter(objSendToCmd2, sSQLConnectionString, 1, sReportFilterID) & "," & _
-						AddParameter(objSendToCmd2, sSQLConnectionString, 2, iColumnNumber) & "," & _
-						AddParameter(objSendToCmd2, sSQLConnectionString, 3, sColumnName) & "," & _
-						AddParameter(objSendToCmd2, sSQLConnectionString, 4, sORDERBYDirection) & "," & _
-						AddParameter(objSendToCmd2, sSQLConnectionString, 5, sGROUPBYType) & "," & _
-						AddParameter(objSendToCmd2, sSQLConnectionString, 6, sTotal) & ")"
+						"VALUES (" & AddParameter(objSendToCmd2, sParameterString, 1, sReportFilterID) & "," & _
+						AddParameter(objSendToCmd2, sParameterString, 2, iColumnNumber) & "," & _
+						AddParameter(objSendToCmd2, sParameterString, 3, sColumnName) & "," & _
+						AddParameter(objSendToCmd2, sParameterString, 4, sORDERBYDirection) & "," & _
+						AddParameter(objSendToCmd2, sParameterString, 5, sGROUPBYType) & "," & _
+						AddParameter(objSendToCmd2, sParameterString, 6, sTotal) & ")"
 						objSendToCmd2.ExecuteNonQuery()
 					Loop
 					objSendToReader.Close()
@@ -301,7 +301,7 @@ Public Class SendToResults
 
 					' Copy the FilterDetail records
 					objSendToCmd.Parameters.Clear()
-					objSendToCmd.CommandText = "SELECT * FROM FilterDetail WHERE FilterID = " & AddParameter(objSendToCmd, sSQLConnectionString, 1, sSendToID)
+					objSendToCmd.CommandText = "SELECT * FROM FilterDetail WHERE FilterID = " & AddParameter(objSendToCmd, sParameterString, 1, sSendToID)
 					objSendToReader = objSendToCmd.ExecuteReader()
 
 					Do While objSendToReader.Read
@@ -314,12 +314,12 @@ Public Class SendToResults
 						objSendToCmd2.Parameters.Clear()
 						objSendToCmd2.CommandText = "INSERT INTO FilterDetail " & _
 						"(FilterID,FilterNumber,Conjunction,ColumnName,Operator,Parameters) " & _
-						"VALUES (" & AddParameter(objSendToCmd2, sSQLConnectionString, 1, sReportFilterID) & "," & _
-						AddParameter(objSendToCmd2, sSQLConnectionString, 2, iFilterNumber) & "," & _
-						AddParameter(objSendToCmd2, sSQLConnectionString, 3, sConjunction) & "," & _
-						AddParameter(objSendToCmd2, sSQLConnectionString, 4, sColumnName) & "," & _
-						AddParameter(objSendToCmd2, sSQLConnectionString, 5, sOperator) & "," & _
-						AddParameter(objSendToCmd2, sSQLConnectionString, 6, sParameters) & ")"
+						"VALUES (" & AddParameter(objSendToCmd2, sParameterString, 1, sReportFilterID) & "," & _
+						AddParameter(objSendToCmd2, sParameterString, 2, iFilterNumber) & "," & _
+						AddParameter(objSendToCmd2, sParameterString, 3, sConjunction) & "," & _
+						AddParameter(objSendToCmd2, sParameterString, 4, sColumnName) & "," & _
+						AddParameter(objSendToCmd2, sParameterString, 5, sOperator) & "," & _
+						AddParameter(objSendToCmd2, sParameterString, 6, sParameters) & ")"
 						objSendToCmd2.ExecuteNonQuery()
 					Loop
 					objSendToReader.Close()
