@@ -12,6 +12,7 @@ Public Class DeleteDataSource
       Dim sDataSourceID As String
       Dim sDataSourceName As String
       Dim sFilterID As String
+      Dim sReportID As String
 
       Dim oDBCommand As IDbCommand
       Dim oDBConnection As IDBConnection
@@ -88,9 +89,9 @@ Public Class DeleteDataSource
                   oDBCommand.CommandText = "SELECT ReportID FROM Report WHERE DataSourceID = '" & Replace(sDataSourceID, "'", "''") & "'"
                   oDataReader = oDBCommand.ExecuteReader
                   While oDataReader.Read()
-                     sFilterID = oDataReader("ReportID")
+                     sReportID = oDataReader("ReportID")
                      'Delete the Records from ReportDetail
-                     oDBCommand1.CommandText = "DELETE FROM ReportDetail WHERE ReportID = '" & sFilterID & "'"
+                     oDBCommand1.CommandText = "DELETE FROM ReportDetail WHERE ReportID = '" & sReportID & "'"
                      oDBCommand1.ExecuteNonQuery()
                   End While
                   oDataReader.Close()

@@ -12,6 +12,7 @@ Public Class DeleteUser
       Dim sUserID As String
       Dim sName As String
       Dim sFilterID As String
+      Dim sReportID As String
 
       Dim oDBCommand As IDbCommand
       Dim oDBConnection As IDBConnection
@@ -87,9 +88,9 @@ Public Class DeleteUser
                   oDBCommand.CommandText = "SELECT ReportID FROM Report WHERE UserID = '" & Replace(sUserID, "'", "''") & "'"
                   oDataReader = oDBCommand.ExecuteReader
                   While oDataReader.Read()
-                     sFilterID = oDataReader("ReportID")
+                     sReportID = oDataReader("ReportID")
                      'Delete the Records from ReportDetail
-                     oDBCommand1.CommandText = "DELETE FROM ReportDetail WHERE ReportID = '" & sFilterID & "'"
+                     oDBCommand1.CommandText = "DELETE FROM ReportDetail WHERE ReportID = '" & sReportID & "'"
                      oDBCommand1.ExecuteNonQuery()
                   End While
                   oDataReader.Close()

@@ -18,12 +18,12 @@ Public Class GenerateReport
 
         Dim InputFileName As String
         Dim OutputFileName As String
-        Dim DectorFileName As String = FileName
-        If Right(DectorFileName, 4) = ".htm" Then
-            DectorFileName = Left(DectorFileName, Len(DectorFileName) - 4)
+        Dim BaseFileName As String = FileName
+        If Right(BaseFileName, 4) = ".htm" Then
+            BaseFileName = Left(BaseFileName, Len(BaseFileName) - 4)
         End If
-        InputFileName = DectorFileName & ".HTM"
-        OutputFileName = DectorFileName & ".PDF"
+        InputFileName = BaseFileName & ".HTM"
+        OutputFileName = BaseFileName & ".PDF"
 
         Dim Options As String
         Options = " --webpage --quiet " _
@@ -94,7 +94,7 @@ Public Class GenerateReport
         Dim oCommand As IDbCommand
         Dim oConnection2 As IDbConnection
         Dim oCommand2 As IDbCommand
-        Dim GetDataParams() As ReportModule.DataSourceColumnsType
+        Dim DataSourceColumns() As ReportModule.DataSourceColumnsType
         Dim DataProviderName As String
         Dim ConnectionString As String
         Dim sFilterAND As String
@@ -368,11 +368,11 @@ Public Class GenerateReport
             Dim ReportFieldNum As Integer = 0
             While oResultSet.Read()
 
-                ReDim Preserve GetDataParams(ReportFieldNum)
+                ReDim Preserve DataSourceColumns(ReportFieldNum)
 
-                GetDataParams(ReportFieldNum).ColumnName = oResultSet("ColumnName")
-                GetDataParams(ReportFieldNum).Description = oResultSet("Description")
-                GetDataParams(ReportFieldNum).DataType = oResultSet("DataType")
+                DataSourceColumns(ReportFieldNum).ColumnName = oResultSet("ColumnName")
+                DataSourceColumns(ReportFieldNum).Description = oResultSet("Description")
+                DataSourceColumns(ReportFieldNum).DataType = oResultSet("DataType")
                 ReportFieldNum = ReportFieldNum + 1
 
             End While
@@ -446,7 +446,7 @@ Public Class GenerateReport
             oConnection.Dispose()
 
             ReportType.NumGroups = ReportType.NumGroups - 1
-            GetDrillDownParams(ReportType.DrillDown, GetDataParams, Request)
+            GetDrillDownParams(ReportType.DrillDown, DataSourceColumns, Request)
 
             GetDataObjects(DataProviderName, oConnection2, oCommand2, ParameterString)
             oConnection2.ConnectionString = ConnectionString

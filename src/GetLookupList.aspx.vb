@@ -14,9 +14,10 @@ Public Class GetLookupList
         Dim objConn As System.Data.IDbConnection
         Dim objRS As IDataReader
         Dim strProviderName As String
-        Dim strGetValue As String
+        Dim strConnectionString As String
         Dim strSQLCommand As New StringBuilder("")
         Dim strDataSourceID As String
+        Dim strTableViewName As String
         Dim strCallback As String
         Dim strFieldName As String
 
@@ -58,13 +59,13 @@ Public Class GetLookupList
             objRS = objCmd.ExecuteReader()
 
             If objRS.Read() Then
-                strGetValue = objRS("ConnectionString")
+                strConnectionString = objRS("ConnectionString")
                 strProviderName = objRS("DataProviderName")
-                strDataSourceID = objRS("TableViewName")
+                strTableViewName = objRS("TableViewName")
             Else
-                strGetValue = ""
+                strConnectionString = ""
                 strProviderName = ""
-                strDataSourceID = ""
+                strTableViewName = ""
             End If
             objRS.Close()
             objConn.Close()
@@ -73,12 +74,12 @@ Public Class GetLookupList
 
             ' get connection parameters of data source chosen
             GetDataObjects(strProviderName, objConn, objCmd)
-            objConn.ConnectionString = strGetValue
+            objConn.ConnectionString = strConnectionString
             objConn.Open()
             objCmd.Connection = objConn
 
             strSQLCommand.Remove(0, strSQLCommand.Length)
-            strSQLCommand.Append("SELECT LookupValue FROM " & strDataSourceID & "Lookup WHERE ColumnName='" & Replace(strFieldName, "'", "''") & "' ORDER BY LookupValue;")
+            strSQLCommand.Append("SELECT LookupValue FROM " & strTableViewName & "Lookup WHERE ColumnName='" & Replace(strFieldName, "'", "''") & "' ORDER BY LookupValue;")
 
             objCmd.CommandText = strSQLCommand.ToString
             objRS = objCmd.ExecuteReader()

@@ -138,14 +138,14 @@ Public Class RefreshDataSourceColumns : Inherits Page
             '  Loop through all table/view columns and match them
             '  against the data source columns.
             '----------------------------------------------------
-            Dim intRowCount As Integer
-            Dim intColumnCount As Integer
+            Dim intFieldCounter As Integer
+            Dim intMatchedColumn As Integer
             Dim intDataSourceColumnCounter As Integer
             Dim strColumnDataType As String
             cmdDB2.CommandText = "SELECT * FROM " & strTableViewName & " WHERE 0=1"
             drDB2 = cmdDB2.ExecuteReader()
             drDB2.Read()
-            For intRowCount = 0 To drDB2.FieldCount - 1
+            For intFieldCounter = 0 To drDB2.FieldCount - 1
 
                 '  Erase the old command if there was one.
                 '-----------------------------------------
@@ -168,7 +168,7 @@ Public Class RefreshDataSourceColumns : Inherits Page
 
                 '  Write the column name.
                 '------------------------
-                sbSQL.Append("'" & Replace(drDB2.GetName(intRowCount), "'", "''") & "',")
+                sbSQL.Append("'" & Replace(drDB2.GetName(intFieldCounter), "'", "''") & "',")
 
                 '  Check if the column is found in the data source
                 '  columns table (for people keeping existing
@@ -176,9 +176,9 @@ Public Class RefreshDataSourceColumns : Inherits Page
                 '------------------------------------------------------
                 blnExists = False
                 For intDataSourceColumnCounter = 0 To intMaxColumnCounter
-                    If LCase(drDB2.GetName(intRowCount)) = LCase(dscColumns(intDataSourceColumnCounter).ColumnName) Then
+                    If LCase(drDB2.GetName(intFieldCounter)) = LCase(dscColumns(intDataSourceColumnCounter).ColumnName) Then
                         blnExists = True
-                        intColumnCount = intDataSourceColumnCounter
+                        intMatchedColumn = intDataSourceColumnCounter
                         Exit For
                     End If
                 Next   ' intDataSourceColumnCounter
@@ -186,12 +186,12 @@ Public Class RefreshDataSourceColumns : Inherits Page
                 If Not blnExists Then
                     '  This is a new column.  Write the description.
                     '-----------------------------------------------
-                    sbSQL.Append("'" & Replace(drDB2.GetName(intRowCount), "'", "''") & "',")
+                    sbSQL.Append("'" & Replace(drDB2.GetName(intFieldCounter), "'", "''") & "',")
 
                     '  Determine the data type.
                     '--------------------------
                     sbSQL.Append("'")
-                    strColumnDataType = drDB2.GetFieldType(intRowCount).ToString
+                    strColumnDataType = drDB2.GetFieldType(intFieldCounter).ToString
                     Select Case strColumnDataType
                         Case "System.String"
                             sbSQL.Append("A")
@@ -217,7 +217,7 @@ Public Class RefreshDataSourceColumns : Inherits Page
 
                     '  Write the heading.
                     '--------------------
-                    sbSQL.Append("'<BR>" & Replace(drDB2.GetName(intRowCount), "'", "''") & "',")
+                    sbSQL.Append("'<BR>" & Replace(drDB2.GetName(intFieldCounter), "'", "''") & "',")
 
                     '  Write the HasLookupList column.
                     '---------------------------------
@@ -241,15 +241,15 @@ Public Class RefreshDataSourceColumns : Inherits Page
                 Else
                     '  This is a pre-existing column.
                     '--------------------------------
-                    sbSQL.Append("'" & dscColumns(intColumnCount).Description & "',")
-                    sbSQL.Append("'" & dscColumns(intColumnCount).DataType & "',")
-                    sbSQL.Append("'" & dscColumns(intColumnCount).IsCurrency & "',")
-                    sbSQL.Append(dscColumns(intColumnCount).Decimals & ",")
-                    sbSQL.Append(dscColumns(intColumnCount).Width & ",")
-                    sbSQL.Append("'" & dscColumns(intColumnCount).Heading & "',")
-                    sbSQL.Append("'" & dscColumns(intColumnCount).HasLookupList & "',")
-                    sbSQL.Append("'" & dscColumns(intColumnCount).ExampleValue1 & "',")
-                    sbSQL.Append("'" & dscColumns(intColumnCount).ExampleValue2 & "'")
+                    sbSQL.Append("'" & dscColumns(intMatchedColumn).Description & "',")
+                    sbSQL.Append("'" & dscColumns(intMatchedColumn).DataType & "',")
+                    sbSQL.Append("'" & dscColumns(intMatchedColumn).IsCurrency & "',")
+                    sbSQL.Append(dscColumns(intMatchedColumn).Decimals & ",")
+                    sbSQL.Append(dscColumns(intMatchedColumn).Width & ",")
+                    sbSQL.Append("'" & dscColumns(intMatchedColumn).Heading & "',")
+                    sbSQL.Append("'" & dscColumns(intMatchedColumn).HasLookupList & "',")
+                    sbSQL.Append("'" & dscColumns(intMatchedColumn).ExampleValue1 & "',")
+                    sbSQL.Append("'" & dscColumns(intMatchedColumn).ExampleValue2 & "'")
 
                     '  Write the end of the SQL.
                     '---------------------------
@@ -261,7 +261,7 @@ Public Class RefreshDataSourceColumns : Inherits Page
                 cmdDB1.CommandText = sbSQL.ToString()
                 cmdDB1.ExecuteNonQuery()
 
-            Next  ' intRowCount
+            Next  ' intFieldCounter
             drDB2.Close()
 
             '  Write the calculated RecordCount column.

@@ -18,8 +18,8 @@ Public Class ReportDesigner
 		Dim example As Double
 		Dim exampleFormatted As String
 		Dim fieldName() As String
-		Dim alphaField As Integer
-		Dim numericField As Integer
+		Dim fieldIndex As Integer
+		Dim lastFieldIndex As Integer
 		Dim firstAlphaField As Integer
 		Dim firstNumericField As Integer
 		Dim cmd As IDbCommand
@@ -155,7 +155,7 @@ Public Class ReportDesigner
 				Response.Write("fieldLookupValues[" & fieldCnt & "] = new Array();" & vbCrLf)
 				fieldCnt = fieldCnt + 1
 			End While
-			numericField = fieldCnt - 1
+			lastFieldIndex = fieldCnt - 1
 			Response.Write(vbCrLf)
 			Response.Write("firstAlphaField = " & firstAlphaField & ";" & vbCrLf)
 			Response.Write("firstNumericField = " & firstNumericField & ";" & vbCrLf)
@@ -220,14 +220,14 @@ Public Class ReportDesigner
 					While dr.Read()
 						reportCnt = reportCnt + 1
 						Response.Write("reportFields[" & reportCnt - 1 & "] = '" & JsEncode(dr("ColumnName")) & "';" & vbCrLf)
-						alphaField = 0
-						For fieldCnt = 0 To numericField
+						fieldIndex = 0
+						For fieldCnt = 0 To lastFieldIndex
 							If fieldName(fieldCnt) = dr("ColumnName") Then
-								alphaField = fieldCnt
+								fieldIndex = fieldCnt
 								Exit For
 							End If
 						Next
-						Response.Write("reportFieldsIndex[" & reportCnt - 1 & "] = " & alphaField & ";" & vbCrLf)
+						Response.Write("reportFieldsIndex[" & reportCnt - 1 & "] = " & fieldIndex & ";" & vbCrLf)
 						Response.Write("reportFieldsOrderBy[" & reportCnt - 1 & "] = '" & JsEncode(dr("OrderBy")) & "';" & vbCrLf)
 						If dr("GroupBy") = "N" Then
 							Response.Write("reportFieldsGroupBy[" & reportCnt - 1 & "] = false;" & vbCrLf)

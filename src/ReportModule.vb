@@ -1836,7 +1836,7 @@ Module ReportModule
     'This string is then tacked on to the Report SQL string as the WHERE clause.
     'It also saves the actual parameators in the Report Parameter array.
     Dim FilterNum As Integer
-    Dim FilterDetail As Integer
+    Dim DrillDownParamNum As Integer
 
     Dim commandDSC As IDbCommand
     Dim connectionDSC As IDbConnection
@@ -1964,12 +1964,12 @@ Module ReportModule
 
       If InStr(DrillDownWHEREClause, "@@@") > 0 Then
 
-        For FilterDetail = 0 To UBound(Report.DrillDown.DrillDownParams)
-          If Report.DrillDown.DrillDownParams(FilterDetail).DataType = "D" Then 'Does not look up DSC filters
+        For DrillDownParamNum = 0 To UBound(Report.DrillDown.DrillDownParams)
+          If Report.DrillDown.DrillDownParams(DrillDownParamNum).DataType = "D" Then 'Does not look up DSC filters
 
             'All date fields can be placed in here
             ReDim Preserve ParameterArray(ParameterIndex)
-            ParameterArray(ParameterIndex) = CDate(Report.DrillDown.DrillDownParams(FilterDetail).Values)
+            ParameterArray(ParameterIndex) = CDate(Report.DrillDown.DrillDownParams(DrillDownParamNum).Values)
 
             Select Case ParameterPrefix
               Case "?"

@@ -10,7 +10,7 @@ Public Class SelectReport
     Dim conApp As IDbConnection
     Dim cmdApp As IDbCommand
     Dim rdrApp As IDataReader
-    Dim iFormStartNum As Int32, iFormEndNum As Int32, iNumDataSources As Int32, iNumReports As Int32, iNumFilters As Int32, iNumSavedFilters As Int32
+    Dim iFilterNum As Int32, iFormEndNum As Int32, iNumDataSources As Int32, iNumReports As Int32, iNumFilters As Int32, iNumSavedFilters As Int32
     Dim sFilterDescriptions() As String, sDataSourceID As String, sIsOnline As String
     Dim sSQL As New StringBuilder("")
 
@@ -294,8 +294,8 @@ Public Class SelectReport
       Response.Write("<SCRIPT LANGUAGE='JavaScript'>" & vbNewLine)
       Response.Write("var filterDescription = new Array();" & vbNewLine)
       If Not sFilterDescriptions Is Nothing Then
-        For iFormStartNum = 0 To UBound(sFilterDescriptions)
-          Response.Write("filterDescription[" & iFormStartNum & "] = '" & Replace(Replace(Replace(Replace(sFilterDescriptions(iFormStartNum), "\", "\\"), "'", "\'"), vbCr, "\r"), vbLf, "\n") & "';" & vbNewLine)
+        For iFilterNum = 0 To UBound(sFilterDescriptions)
+          Response.Write("filterDescription[" & iFilterNum & "] = '" & Replace(Replace(Replace(Replace(sFilterDescriptions(iFilterNum), "\", "\\"), "'", "\'"), vbCr, "\r"), vbLf, "\n") & "';" & vbNewLine)
         Next
       End If
       Response.Write("</SCRIPT>" & vbNewLine)

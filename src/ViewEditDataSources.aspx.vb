@@ -119,9 +119,9 @@ Public Class ViewEditDataSources
                     Throw
                 End Try
 
-                ' The connection is closed above. L0 still runs the common cleanup, including
+                ' The connection is closed above. CleanUp still runs the common cleanup, including
                 ' disposing the command.
-                GoTo L0
+                GoTo CleanUp
 
             End If
 
@@ -138,7 +138,7 @@ Public Class ViewEditDataSources
                 ' e.g. deleted by another administrator meanwhile
                 Response.Write("</TABLE></FORM><BR><B>Data Source ID '" & Server.HtmlEncode(strDataSourceID) & "' does not exist.</B>")
                 objDataReader.Close()
-                GoTo L0
+                GoTo CleanUp
             End If
             strDataSourceName = objDataReader("DataSourceName")
             strDataProviderID = objDataReader("DataProviderID")
@@ -255,7 +255,7 @@ Public Class ViewEditDataSources
 
 ' Both branches end here, as does an edit of a data source that no longer exists. The list
 ' branch jumps here after its own Close, so Close may run twice on the same connection.
-L0:
+CleanUp:
             objConnection.Close()
             objConnection.Dispose()
             objCommand.Dispose()
