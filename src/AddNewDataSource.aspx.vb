@@ -24,10 +24,7 @@ Public Class AddNewDataSource
             WriteMainMenu(Request, Response, Session)
 
 
-            'Retrieve and store the data provider name for
-            'for subsequent use.
-            Dim strDataProvider As String = ApplicationDataProviderName
-            GetDataObjects(strDataProvider, conn, cmd, "?")
+            GetDataObjects(ApplicationDataProviderName, conn, cmd, "?")
             conn.ConnectionString = ApplicationConnectionString
             conn.Open()
             cmd.Connection = conn

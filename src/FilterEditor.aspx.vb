@@ -51,7 +51,7 @@ Public Class FilterEditor
             DB.Connection = dbConn
 
             ' get the parameters of this request, starting with the data source ID
-            DataSourceID = CType(Request.QueryString("DataSourceID"), String)
+            DataSourceID = Request.QueryString("DataSourceID")
 
             ' a data source ID must be passed to this routine, so if we don't have one grab the
             ' data source that was selected last in the session
@@ -62,7 +62,7 @@ Public Class FilterEditor
             ' of.  The user ID will be passed as a parameter when we are editing a 'shared' filter.
             If Request.QueryString("FilterType") <> "B" Then
                 UserID = Session("User.UserID")
-                FilterID = CType(Request.QueryString("FilterID"), String)
+                FilterID = Request.QueryString("FilterID")
 
                 ' if no filter ID is passed to this routine then we have a new filter, so grab the last
                 ' filter ID that was selected
@@ -70,7 +70,7 @@ Public Class FilterEditor
             Else
                 ' only an administrator edits the base filters of the users
                 If Session("User.SecurityLevel") <> "A" Then Throw New UnauthorizedAccessException("You do not have permissions to access this page.")
-                UserID = CType(Request.QueryString("UserID"), String)
+                UserID = Request.QueryString("UserID")
 
                 ' get the Data Source Name that we will need later
                 SQL.Remove(0, SQL.Length)

@@ -122,7 +122,6 @@ Public Class GenerateReport
         Dim oParam() As IDataParameter
         Dim ParameterString As String
         Dim ReportFormatString As String
-        Dim ReportCurrencyPosition As String
 
         Dim ReportDateClause() As DateTime
 
@@ -425,8 +424,7 @@ Public Class GenerateReport
                             Next
                         End If
                         If oResultSet("IsCurrency") = "Y" And ReportType.OutputFormat <> "CSV" And ReportType.OutputFormat <> "XML" Then
-                            ReportCurrencyPosition = GlobalModule.FormattingCurrencyPosition
-                            If ReportCurrencyPosition = "Right" Then
+                            If GlobalModule.FormattingCurrencyPosition = "Right" Then
                                 ReportFormatString = ReportFormatString & " \" & GlobalModule.FormattingCurrencySymbol
                             Else
                                 ReportFormatString = "\" & GlobalModule.FormattingCurrencySymbol & " " & ReportFormatString

@@ -232,8 +232,6 @@ Module GlobalModule
       Dim IV() As Byte = {12, 34, 140, 17, 201, 37, 88, 91}
 
       bDataToEncrypt = System.Text.Encoding.UTF8.GetBytes(Data)
-      Dim derivedPassword As New PasswordDeriveBytes(Key, byKey)
-
       byKey = MD5.Create().ComputeHash(System.Text.Encoding.UTF8.GetBytes(Key))
       desProvider.KeySize = 128
       Dim desEncrypt As ICryptoTransform = desProvider.CreateEncryptor(byKey, IV)
@@ -273,8 +271,6 @@ Module GlobalModule
          For DataLength = 1 To bDataToDecrypt.Length
             bDataToDecrypt(DataLength - 1) = CType(Asc(Mid(EncryptedString, DataLength, 1)), Byte)
          Next DataLength
-         Dim derivedPassword As New PasswordDeriveBytes(Key, byKey)
-
          byKey = MD5.Create().ComputeHash(System.Text.Encoding.UTF8.GetBytes(Key))
          Dim desDecrypt As ICryptoTransform = desProvider.CreateDecryptor(byKey, IV)
          encryptStream = New MemoryStream
@@ -346,7 +342,6 @@ Module GlobalModule
       Dim RDACmd As IDbCommand
       Dim RDAReader As IDataReader
       Dim ParameterString As String
-      Dim ReturnValue As Object
 
       GetDataObjects(ApplicationDataProviderName, RDAConn, RDACmd, ParameterString)
 
@@ -436,8 +431,7 @@ Module GlobalModule
       RDACmd.Dispose()
       RDAConn.Dispose()
 
-      ReturnValue = SelectClause.ToString & " " & GroupByClause.ToString & " " & OrderByClause.ToString
-      Return ReturnValue
+      Return SelectClause.ToString & " " & GroupByClause.ToString & " " & OrderByClause.ToString
 
    End Function
 
@@ -458,13 +452,11 @@ Module GlobalModule
       Dim RDACmd As IDbCommand
       Dim RDAReader As IDataReader
       Dim ParameterString As String
-      Dim ReturnValue As Object
       Dim Loop1 As Integer
       Dim Params As String
       Dim SQLParams As String
       Dim SQLWord As String
       Dim [ParamArray]() As String
-      Dim ParamList As String
 
       GetDataObjects(ApplicationDataProviderName, RDAConn, RDACmd, ParameterString)
 
@@ -504,7 +496,7 @@ Module GlobalModule
 
          End If
 
-         If CType(DataType, String) = "D" Then
+         If DataType = "D" Then
             For Loop1 = 0 To UBound([ParamArray])
                [ParamArray](Loop1) = "@@@"
             Next Loop1
@@ -512,8 +504,8 @@ Module GlobalModule
          End If
 
          If InStr(SQLWord, "[List]") > 0 Then
-            If CType(DataType, String) = "A" Or CType(DataType, String) = "D" Then
-               If CType(DataType, String) = "D" Then
+            If DataType = "A" Or DataType = "D" Then
+               If DataType = "D" Then
                   SQLParams = Params
                Else
                   SQLParams = "'" & Replace(MakeSQLText(Params), ",", "','") & "'"
@@ -523,8 +515,8 @@ Module GlobalModule
             End If
             SQLParams = Replace(SQLWord, "[List]", SQLParams)
          ElseIf InStr(SQLWord, "[2]") > 0 Then
-            If CType(DataType, String) = "A" Or CType(DataType, String) = "D" Then
-               If CType(DataType, String) = "D" Then
+            If DataType = "A" Or DataType = "D" Then
+               If DataType = "D" Then
                   SQLParams = Replace(SQLWord, "[1]", [ParamArray](0))
                Else
                   SQLParams = Replace(SQLWord, "[1]", "'" & MakeSQLText([ParamArray](0)) & "'")
@@ -532,8 +524,8 @@ Module GlobalModule
             Else
                SQLParams = Replace(SQLWord, "[1]", MakeSQLNumber([ParamArray](0)))
             End If
-            If CType(DataType, String) = "A" Or CType(DataType, String) = "D" Then
-               If CType(DataType, String) = "D" Then
+            If DataType = "A" Or DataType = "D" Then
+               If DataType = "D" Then
                   SQLParams = Replace(SQLParams, "[2]", [ParamArray](1))
                Else
                   SQLParams = Replace(SQLParams, "[2]", "'" & MakeSQLText([ParamArray](1)) & "'")
@@ -542,10 +534,10 @@ Module GlobalModule
                SQLParams = Replace(SQLParams, "[2]", MakeSQLNumber([ParamArray](1)))
             End If
          Else
-            If CType(DataType, String) = "A" Or CType(DataType, String) = "D" Then
+            If DataType = "A" Or DataType = "D" Then
                If InStr(SQLWord, "LIKE") > 0 Then
                   SQLParams = Replace(SQLWord, "[1]", MakeSQLText([ParamArray](0)))
-               ElseIf CType(DataType, String) = "D" Then
+               ElseIf DataType = "D" Then
                   SQLParams = Replace(SQLWord, "[1]", [ParamArray](0))
                Else
                   SQLParams = Replace(SQLWord, "[1]", "'" & MakeSQLText([ParamArray](0)) & "'")
@@ -556,10 +548,10 @@ Module GlobalModule
          End If
 
          If PreviousColumnName <> "" Then
-            If CType(PreviousConjunction, String) = "and" And CType(Conjunction, String) = "or" Then
+            If PreviousConjunction = "and" And Conjunction = "or" Then
                WHEREClauseString.Append(" " & PreviousConjunction & " " & PreviousColumnName & " " & Replace(PreviousSQL, "Not Specified", ""))
             Else
-               If CType(Conjunction, String) = "and" And CType(PreviousConjunction, String) = "or" Then
+               If Conjunction = "and" And PreviousConjunction = "or" Then
                   WHEREClauseString.Append(" " & PreviousConjunction & " " & PreviousColumnName & " " & Replace(PreviousSQL, "Not Specified", "") & " ")
                Else
                   WHEREClauseString.Append(" " & PreviousConjunction & " " & PreviousColumnName & " " & Replace(PreviousSQL, "Not Specified", ""))
@@ -574,7 +566,7 @@ Module GlobalModule
       FilterDescriptionString.Remove(0, 1)
       FilterDescriptionTextOnlyString.Remove(0, 1)
 
-      If CType(Conjunction, String) <> "or" Then
+      If Conjunction <> "or" Then
          WHEREClauseString.Append(" " & Conjunction & " " & ColumnName & " " & Replace(SQLParams, "Not Specified", ""))
       Else
          WHEREClauseString.Append(" " & Conjunction & " " & ColumnName & " " & Replace(SQLParams, "Not Specified", ""))
@@ -610,8 +602,7 @@ Module GlobalModule
       RDACmd.Dispose()
       RDAConn.Dispose()
 
-      ReturnValue = WHEREClauseString.ToString
-      Return ReturnValue
+      Return WHEREClauseString.ToString
 
    End Function
 

@@ -59,7 +59,7 @@ Public Class RefreshDataSourceColumns : Inherits Page
             Dim intDataProviderID As Object
             Dim strConnectionString As String
             Dim strTableViewName As String
-            strDataSourceID = Replace(CStr(Request.QueryString("DataSourceID")), "'", "''")
+            strDataSourceID = Replace(Request.QueryString("DataSourceID"), "'", "''")
             cmdDB1.CommandText = "SELECT DataSourceID,DataSourceName,DataProviderID,ConnectionString,TableViewName " & _
                 "FROM DataSource WHERE DataSourceID = '" & strDataSourceID & "'"
             drDB = cmdDB1.ExecuteReader()

@@ -11,7 +11,6 @@ Public Class ReportDesigner
 
 	Public Sub Main()
 		Dim selectedDataSourceID As String
-		Dim parm As String
 		Dim i As Integer
 		Dim valueOne As Double
 		Dim valueTwo As Double
@@ -138,8 +137,7 @@ Public Class ReportDesigner
 							Next
 						End If
 						If dr("IsCurrency") = "Y" Then
-							parm = FormattingCurrencyPosition
-							If parm = "Right" Then
+							If FormattingCurrencyPosition = "Right" Then
 								exampleFormatted = exampleFormatted & "\ " & FormattingCurrencySymbol
 							Else
 								exampleFormatted = "\" & FormattingCurrencySymbol & " " & exampleFormatted

@@ -1840,7 +1840,6 @@ Module ReportModule
 
     Dim commandDSC As IDbCommand
     Dim connectionDSC As IDbConnection
-    Dim DSCdr As IDataReader
     Dim FilterDef As String
     Dim ParameterIndex As Integer
     Dim ParameterPrefix As String
@@ -1990,7 +1989,6 @@ Module ReportModule
     End If
 
     connectionDSC.Close()
-    DSCdr = Nothing
     commandDSC.Dispose()
     connectionDSC.Dispose()
 

@@ -268,7 +268,7 @@ Public Class SaveFilter
 
     Private Function JsText(ByVal value As String) As String
         'Escapes a value for use inside a single-quoted JavaScript string literal
-        Return Replace(Replace(Replace(Replace(CStr(value), "\", "\\"), "'", "\'"), vbCr, "\r"), vbLf, "\n")
+        Return Replace(Replace(Replace(Replace(value, "\", "\\"), "'", "\'"), vbCr, "\r"), vbLf, "\n")
     End Function
 
 End Class

@@ -10,7 +10,7 @@ Public Class SelectReport
     Dim conApp As IDbConnection
     Dim cmdApp As IDbCommand
     Dim rdrApp As IDataReader
-    Dim iFilterNum As Int32, iFormEndNum As Int32, iNumDataSources As Int32, iNumReports As Int32, iNumFilters As Int32, iNumSavedFilters As Int32
+    Dim iFilterNum As Int32, iNumDataSources As Int32, iNumReports As Int32, iNumFilters As Int32
     Dim sFilterDescriptions() As String, sDataSourceID As String, sIsOnline As String
     Dim sSQL As New StringBuilder("")
 
@@ -156,9 +156,6 @@ Public Class SelectReport
       Response.Write("</TR>" & vbNewLine)
       Response.Write("</TABLE>" & vbNewLine)
 
-      'Save Number of Reports
-      iFormEndNum = iNumReports
-
       Response.Write("<BR>")
 
       Response.Write("<TABLE BORDER=0 CELLPADDING=0 CELLSPACING=0>" & vbNewLine)
@@ -215,9 +212,6 @@ Public Class SelectReport
       Response.Write("</TR>" & vbNewLine)
       Response.Write("</TABLE>" & vbNewLine)
 
-      'Save Number of Filters
-      iNumSavedFilters = iNumFilters
-
       Response.Write("<BR>")
 
       'Write out beginning of page
@@ -254,7 +248,7 @@ Public Class SelectReport
       Response.Write("<TD ALIGN=CENTER><INPUT TYPE=BUTTON CLASS=Button ID=GenerateReportButton1 NAME=GenerateReportButton1 VALUE='Generate Report' TITLE='Click to Generate the Report' onClick=submitForm()")
 
       'Determine if the Report should be enabled
-      If iFormEndNum = 0 Or (iNumSavedFilters = 0 And ApplicationAllowAllDataFilter = "N") Or sIsOnline = "N" Then
+      If iNumReports = 0 Or (iNumFilters = 0 And ApplicationAllowAllDataFilter = "N") Or sIsOnline = "N" Then
         Response.Write(" DISABLED")
       End If
 
@@ -279,7 +273,7 @@ Public Class SelectReport
       Response.Write("<TR>" & vbNewLine)
       Response.Write("<TD ALIGN=CENTER><INPUT TYPE=BUTTON CLASS=Button ID=GenerateReportButton2 NAME=GenerateReportButton2 VALUE='Generate Report' onClick=submitForm()")
 
-      If iFormEndNum = 0 Or sIsOnline = "N" Then
+      If iNumReports = 0 Or sIsOnline = "N" Then
         Response.Write(" DISABLED")
       End If
 

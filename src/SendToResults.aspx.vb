@@ -6,18 +6,14 @@ Public Class SendToResults
 	Public Sub Main()
 
 		Dim sParameterString As String
-		Dim sSQLConnectionString2 As String
-		Dim sDataProviderType As String
 		Dim bAccessAllDataSources As Boolean
 		Dim sAccessibleDataSources As String
 		Dim sSendToType As String
 		Dim sDataSourceID As String
-		Dim sOriginalDataSourceID As String
 		Dim sSendToID As String
 		Dim sName As String
 		Dim sOriginalName As String
 		Dim sSendToUserID As String
-		Dim sUserID As String
 		Dim dtLastSavedDate As Date
 
 		Dim sReportFilterID As String
@@ -36,18 +32,9 @@ Public Class SendToResults
 		Dim objSendToConn2 As IDbConnection
 		Dim objSendToReader As IDataReader
 		Dim objParam As Object
-		Dim sSQL As String
-		Dim sSQL2 As String
-		Dim sReportID As String
-		Dim sFilterID As String
 		Dim sDataSourceName As String
 
 		Dim sDrillDownToID As String
-		Dim iDisplayFlag As String
-		Dim sSTARTColor As String
-		Dim sSTARTColumn As String
-		Dim sSTOPColor As String
-		Dim sSTOPColumn As String
 
 		Dim sDetailSummaryFlag As String
 

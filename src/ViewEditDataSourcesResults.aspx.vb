@@ -12,7 +12,6 @@ Public Class ViewEditDataSourcesResults
         Dim oAppDBConn As IDbConnection
         Try
 
-            Dim sSQL As String
             Dim iRow As Integer
             Dim iColCount As Integer
             Dim sDSID, sDataSourceName As String
