@@ -101,7 +101,6 @@ Public Class GenerateReport
         Dim SQLGroupBy As String
         Dim SQLOrderBy As String
         Dim SQLSelect As String
-        Dim HTMLPath As String
         Dim TempPath As String
 
         Dim DefaultFilterID As String
@@ -114,10 +113,8 @@ Public Class GenerateReport
         Dim FilterID As String
 
         Dim ReportID As String
-        Dim ReportTypeName As String
         Dim LastRefreshedDate As DateTime
         Dim ReportType As ReportModule.ReportType
-        Dim SQLCommand As New System.Text.StringBuilder("")
         Dim TableViewName As String
         Dim oParam() As IDataParameter
         Dim ParameterString As String
@@ -133,8 +130,6 @@ Public Class GenerateReport
                 Return
             End If
             Server.ScriptTimeout = 900
-
-            ReportTypeName = Request.Form("ReportType")
 
             'retrieve and validate information from the form and the database
             If Request.Form("ReportID") = "" Or Request.Form("FilterID") = "" Then
@@ -153,7 +148,6 @@ Public Class GenerateReport
                 ReportType.OutputFormat = "ViewPrint"
             End If
             TempPath = Session("AppPhysicalPath") & "\TEMP\"
-            HTMLPath = Session("AppPhysicalPath") & "\HTMLDOC\"
 
             If ReportType.OutputFormat <> "ViewPrint" Then
                 If Request.Form("OutputFileName") <> "" Then
@@ -816,18 +810,17 @@ Public Class GenerateReport
                     ReportType.oExcel.oSheet = Nothing
                     ReportType.oExcel.oExcel = Nothing
                 Case "PDF"
-                    Dim HTMLRtnCode As Integer
                     If ReportType.TotalWidth > 0 And ReportType.TotalWidth < 800 Then
-                        HTMLRtnCode = CreatePDFFile(ReportType.OutputFileGUID, "P", 8)
+                        CreatePDFFile(ReportType.OutputFileGUID, "P", 8)
                     End If
                     If ReportType.TotalWidth >= 800 And ReportType.TotalWidth < 1200 Then
-                        HTMLRtnCode = CreatePDFFile(ReportType.OutputFileGUID, "P", 6)
+                        CreatePDFFile(ReportType.OutputFileGUID, "P", 6)
                     End If
                     If ReportType.TotalWidth >= 1200 And ReportType.TotalWidth < 1600 Then
-                        HTMLRtnCode = CreatePDFFile(ReportType.OutputFileGUID, "L", 8)
+                        CreatePDFFile(ReportType.OutputFileGUID, "L", 8)
                     End If
                     If ReportType.TotalWidth >= 1600 Then
-                        HTMLRtnCode = CreatePDFFile(ReportType.OutputFileGUID, "L", 6)
+                        CreatePDFFile(ReportType.OutputFileGUID, "L", 6)
                     End If
 
             End Select
