@@ -358,15 +358,15 @@ Public Class GenerateReport
                 & " ORDER BY ColumnName")
             oCommand.CommandText = sSQL.ToString()
             oResultSet = oCommand.ExecuteReader()
-            Dim ReportFieldNum As Integer = 0
+            Dim ColumnNum As Integer = 0
             While oResultSet.Read()
 
-                ReDim Preserve DataSourceColumns(ReportFieldNum)
+                ReDim Preserve DataSourceColumns(ColumnNum)
 
-                DataSourceColumns(ReportFieldNum).ColumnName = oResultSet("ColumnName")
-                DataSourceColumns(ReportFieldNum).Description = oResultSet("Description")
-                DataSourceColumns(ReportFieldNum).DataType = oResultSet("DataType")
-                ReportFieldNum = ReportFieldNum + 1
+                DataSourceColumns(ColumnNum).ColumnName = oResultSet("ColumnName")
+                DataSourceColumns(ColumnNum).Description = oResultSet("Description")
+                DataSourceColumns(ColumnNum).DataType = oResultSet("DataType")
+                ColumnNum = ColumnNum + 1
 
             End While
             oResultSet.Close()

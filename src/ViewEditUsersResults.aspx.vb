@@ -19,7 +19,7 @@ Public Class ViewEditUsersResults
                Dim ActiveAccount As String
 			Dim i As Integer
                Dim DataSources() As String
-               Dim Result As Object
+               Dim Parameter As Object
                Dim PasswordParam As String
 
 
@@ -61,8 +61,8 @@ Public Class ViewEditUsersResults
                    DBCommand.ExecuteNonQuery()
                    If Request.Form("NewPassword") <> "" Then
                        DBCommand.CommandText = "UPDATE Users SET Password = " & PasswordParam & " WHERE UserID = '" & QuoteSql(Request.Form("UserID")) & "'"
-                       Result = DBCommand.CreateParameter
-                       With Result
+                       Parameter = DBCommand.CreateParameter
+                       With Parameter
                            .ParameterName = PasswordParam
                            Select Case LCase(ApplicationDataProviderName)
                                Case "system.data.oledb", "oracle.dataaccess", "microsoft.data.odbc"
@@ -70,9 +70,9 @@ Public Class ViewEditUsersResults
                                    .Size = 255
                                    Dim encryptedBytes() As Byte = EncryptData(GenerateRandomString, Request.Form("NewPassword"))
                                    Dim encryptedString As String = ""
-                                   Dim intPad As Integer
-                                   For intPad = 0 To encryptedBytes.Length - 1
-                                       encryptedString = encryptedString & Chr(encryptedBytes(intPad))
+                                   Dim intByte As Integer
+                                   For intByte = 0 To encryptedBytes.Length - 1
+                                       encryptedString = encryptedString & Chr(encryptedBytes(intByte))
                                    Next
                                    .Value = encryptedString
                                Case Else
@@ -82,7 +82,7 @@ Public Class ViewEditUsersResults
                            .Direction = ParameterDirection.Input
                        End With
                        DBCommand.Parameters.Clear()
-                       DBCommand.Parameters.Add(Result)
+                       DBCommand.Parameters.Add(Parameter)
                        DBCommand.ExecuteNonQuery()
                        UpdateDateTimeField(DBCommand, PasswordParam, "Users", "PasswordChangeDate", "UserID='" & QuoteSql(Request.Form("UserID")) & "'", Now)
                    End If
