@@ -470,7 +470,7 @@ Public Class GenerateReport
                     If ParamPrefix = "?" Then
                         oParam(p).ParameterName = "?"
                     Else
-                        oParam(p).ParameterName = Left(ParameterString, 1) & "p" & p.ToString
+                        oParam(p).ParameterName = ParamPrefix & "p" & p.ToString
                     End If
                     oParam(p).Direction = Data.ParameterDirection.Input
                     oParam(p).Value = ReportDateClause(p)
